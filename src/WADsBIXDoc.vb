@@ -18,7 +18,21 @@ Public Class WADsBIXDoc
 #Region "Simple Version for Meta"
     ' only returns EX_PARAM(ameters)
     Public Class Simple
+        ''' <summary>
+        ''' An indexed name such as "CHART_TYPE[2]" becomes the path of that param, as
+        ''' getExistingParameterNode reads it; other names stay as they are.
+        ''' </summary>
+        Private Shared Function IndexedNameToXPath(ByVal iParamName As String) As String
+            Dim lName As String = Nothing
+            Dim lIndex As Integer
+            If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 AndAlso isIndexedParameter(iParamName, lName, lIndex) Then
+                Return "bi:param[@name='" & lName & "' and @index='" & lIndex & "']"
+            End If
+            Return iParamName
+        End Function
+
         Public Shared Sub setParameter(ByVal iNode As XmlElement, ByVal iParamName As String, ByVal iValue As String)
+            iParamName = IndexedNameToXPath(iParamName)
             If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 Then
                 WADsBIXDoc.CreateOverwriteParamAttribute(iNode, iParamName, "value", iValue)
             ElseIf iParamName.IndexOf("bi:") <> -1 Then
@@ -35,6 +49,7 @@ Public Class WADsBIXDoc
         ''' alone and reports False.
         ''' </summary>
         Public Shared Function setParameterIfDistinct(ByVal iNode As XmlElement, ByVal iParamName As String, ByVal iValue As String) As Boolean
+            iParamName = IndexedNameToXPath(iParamName)
             If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 Then
                 Return WADsBIXDoc.CreateOverwriteParamAttributeIfDistinct(iNode, iParamName, "value", iValue)
             ElseIf iParamName.IndexOf("bi:") <> -1 Then
@@ -45,6 +60,7 @@ Public Class WADsBIXDoc
         End Function
 
         Public Shared Sub setParameter(ByVal iNode As XmlElement, ByVal iParamName As String, ByVal iValue As String, ByVal iText As String)
+            iParamName = IndexedNameToXPath(iParamName)
             If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 Then
                 ' The second call finds the node the first one created, so value and text end
                 ' up on the same param.
@@ -64,6 +80,7 @@ Public Class WADsBIXDoc
         ''' A plain name removes every param of that name, whatever its index or type.
         ''' </summary>
         Public Shared Sub RemoveParameter(ByVal iNode As XmlElement, ByVal iParamName As String)
+            iParamName = IndexedNameToXPath(iParamName)
             If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 Then
                 WADsBIXDoc.RemoveXPathNodes(iNode, "bi:param[@name='" & iParamName & "']")
             ElseIf iParamName.IndexOf("bi:") <> -1 Then
@@ -84,6 +101,7 @@ Public Class WADsBIXDoc
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Function getParameterValueOrDefault(ByVal iXMLNode As XmlElement, ByVal iParamName As String, ByVal iDefaultValue As String) As String
+            iParamName = IndexedNameToXPath(iParamName)
             ' Plain names read the value attribute directly; a param that exists without a
             ' value attribute yields "" rather than iDefaultValue.
             If iParamName.IndexOfAny(New Char() {":"c, "/"c}) = -1 Then
