@@ -142,10 +142,10 @@ Public Class WADsBIXDoc
                     Dim ChildNodes As XmlNodeList = CloneNode.ChildNodes
                     Dim pTagNode As XmlNode
                     Dim iCount As Integer
-                    Dim CloneNodes() As XmlNode
+                    Dim CloneNodes As New List(Of XmlNode)
                     For Each pTagNode In ChildNodes
                         If Not WADsBIXDoc.isParamNode(pTagNode) Then
-                            CloneNodes.SetValue(pTagNode, iCount)
+                            CloneNodes.Add(pTagNode)
                             iCount += 1
                         Else
                             Continue For
@@ -156,9 +156,6 @@ Public Class WADsBIXDoc
                     Next
                     Dim paramnode As XmlNode = iBodyNode.LastChild
                     iBodyNode.InsertAfter(CloneNode, paramnode)
-                    Dim bok As Boolean = False
-                    Do Until bok
-                    Loop
                     BExXMLServices.BExXMLShared.StripNode(pParentNode)
                     bAltered = True
                 End If
@@ -842,8 +839,8 @@ Public Class WADsBIXDoc
         Catch ex As Xml.XmlException
             ' The prefix is read from the message text of the XmlException, so only errors
             ' whose message matches this pattern are repaired; any other parse error is logged
-            ' below and not rethrown.
-            m = Regex.Match(ex.Message, "'([^']+)' is an undeclared namespace")
+            ' below and rethrown to the caller.
+            m = Regex.Match(ex.Message, "'([^']+)' is an undeclared (?:namespace|prefix)")
             If m.Success Then
 
                 ' Declarations found in the sample text override the table entries for the
@@ -887,6 +884,7 @@ Public Class WADsBIXDoc
 
             Else
                 Log.Trace.Exception(ex, Nothing)
+                Throw
             End If
         End Try
     End Sub
@@ -979,7 +977,7 @@ Public Class WADsBIXDoc
             Return Nothing
             ' root Found
         End If
-        Return GetBIContextElement(iNode.ParentNode)
+        Return GetBIContextElement(iNode.ParentNode, iItemParameterUnAware)
     End Function
 
     ''' <summary>
@@ -1121,7 +1119,7 @@ Public Class WADsBIXDoc
     ''' <returns>number of siblings or 0 if root</returns>
     Private Shared Function countPrecedingSiblings(ByVal iElement As XmlElement, ByVal iNameAttributeValue As String) As String
 
-        Dim sTagName As String = iElement.LocalName
+        Dim sTagName As String = iElement.Name
         Dim count As Integer = -1
         Dim currNode As XmlNode = iElement
         Do While Not (currNode.PreviousSibling Is Nothing)
@@ -1134,8 +1132,9 @@ Public Class WADsBIXDoc
                 count += 1
             End If
         Loop
+        ' The node itself is the one after count + 1 like-named siblings.
         If count >= 0 Then
-            Return (count + 1).ToString
+            Return (count + 2).ToString
         End If
         Return ""
     End Function
@@ -1157,7 +1156,7 @@ Public Class WADsBIXDoc
         Dim IPXpath As String
         Dim r As String
         r = ""
-        r = iXMLNode.Name & "["
+        r = iXMLNode.Name
 
         'get tagname and tagposition
         Dim sTagName As String
@@ -1178,13 +1177,13 @@ Public Class WADsBIXDoc
         If sName <> String.Empty OrElse sIndex <> String.Empty Then
             r = r & "["
             If sName <> String.Empty Then
-                r = r & "name='" & sName & "'"
+                r = r & "@name='" & sName & "'"
             End If
             If sName <> String.Empty AndAlso sIndex <> String.Empty Then
                 r = r & " and "
             End If
             If sIndex <> String.Empty Then
-                r = r & "index='" & sIndex & "'"
+                r = r & "@index='" & sIndex & "'"
             End If
             r = r & "]"
         End If
@@ -1727,7 +1726,7 @@ Public Class WADsBIXDoc
             iPrefix = "ITEM"
         End If
         If iPrefix.Length > 27 Then
-            iPrefix = iPrefix.Substring(27)
+            iPrefix = iPrefix.Substring(0, 27)
         End If
         Dim i As Integer
         idx = 1
