@@ -7,7 +7,7 @@ Imports com.sap.bi.et.common.appl
 Partial Public Class WADsMessages
     ''' <summary>
     ''' Message built from one bi:message element. The message class, number, type, text and
-    ''' node address come from its attributes, and the parameters come from its bi:param
+    ''' node address come from its attributes, and the parameters come from its bi:par
     ''' children.
     ''' </summary>
     Private Class MessagePreExecution
@@ -38,16 +38,16 @@ Partial Public Class WADsMessages
             End Select
             Longtext = iNode.GetAttribute("longtext")
             fRawMsgText = iNode.GetAttribute("text")
-            NodeAdress = iNode.GetAttribute("nodeAdress")
+            NodeAdress = iNode.GetAttribute("nodeAddress")
             ''get parameters from XML Chld 
             Dim lChildList As XmlNodeList
-            'ist bi:param
+            'ist bi:par
             Dim ArgA As ArrayList = New ArrayList
             Dim lArgANodes As ArrayList = New ArrayList
             Dim lChildNode As XmlElement
             Dim lNr As Integer
             Dim lhasattributeValue As Boolean
-            lChildList = iNode.SelectNodes("./bi:param", WADConst.BINamespaceManager.xmlnsmgr)
+            lChildList = iNode.SelectNodes("./bi:par", WADConst.BINamespaceManager.xmlnsmgr)
             For Each lChildNode In lChildList
                 Log.Debug.Assert(Not lChildNode.HasAttribute("value"), "No information provided", "")
                 Log.Debug.Assert(lChildNode.HasAttribute("nr"), "No information provided", "")

@@ -20,3 +20,21 @@ Friend Module TestXml
         Return CType(iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr), XmlElement)
     End Function
 End Module
+
+''' <summary>
+''' Runs iAction while WAD_BW_TEXTS names a text file with the given lines (class, number, short
+''' text, long text, tab-separated).
+''' </summary>
+Friend Module BackendTexts
+    Friend Sub WithBackendTexts(ByVal iLines() As String, ByVal iAction As Action)
+        Dim lFN As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllLines(lFN, iLines)
+        Environment.SetEnvironmentVariable("WAD_BW_TEXTS", lFN)
+        Try
+            iAction()
+        Finally
+            Environment.SetEnvironmentVariable("WAD_BW_TEXTS", Nothing)
+            IO.File.Delete(lFN)
+        End Try
+    End Sub
+End Module
