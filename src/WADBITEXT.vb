@@ -16,8 +16,19 @@ Public Class WADBITEXT
         REPORT
     End Enum
 
+    ''' <summary>
+    ''' True when the file loads as XML and holds a bi:text element, which DocumentTextReplace
+    ''' would replace.
+    ''' </summary>
     Public Shared Function ExtractBITEXT(ByVal iFullFN As String, Optional ByVal iPathPrefix As String = "") As Boolean
-
+        Dim ldoc As BExXMLDoc = New BExXMLDoc
+        Try
+            ldoc.LoadFileFN(iFullFN)
+        Catch lexc As Exception
+            Log.Debug.Exception("Not an XML file: " & iFullFN, lexc)
+            Return False
+        End Try
+        Return ldoc.SelectSingleNode("//bi:text", BINamespaceManager.xmlnsmgr) IsNot Nothing
     End Function
 
     ''' <summary>

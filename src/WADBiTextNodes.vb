@@ -55,9 +55,17 @@ Public Class WADBiTextNodes
 
 	end function
 
+    ''' <summary>
+    ''' A canonic text becomes a bi:text child; any other text becomes the value, with no children.
+    ''' </summary>
     private Shared Sub implSetCanonicText(ByVal iParamNode as XmlElement, _
                             ByVal iString As String)
-
+        If isCanonicString(iString) Then
+            toBiTextNode(iParamNode, iString)
+        Else
+            BExXMLShared.removeAllChildren(iParamNode)
+            iParamNode.SetAttribute("value", iString)
+        End If
     End Sub
 
     ''' <summary>
@@ -76,8 +84,17 @@ Public Class WADBiTextNodes
         End If
     End Function
 
+    ''' <summary>
+    ''' The attribute=value pairs of the param's bi:text child joined by ";", else its value.
+    ''' </summary>
     Public shared Function toCanonicText(ByVal iParamNode As XmlNode) As String
         If WADsBIXDoc.isParamNode(iParamNode) Then
+            If Not hasBiText(iParamNode) Then Return CType(iParamNode, XmlElement).GetAttribute("value")
+            Dim lPairs As New List(Of String)
+            For Each lAtt As XmlAttribute In iParamNode.SelectSingleNode("bi:text", BINamespaceManager.xmlnsmgr).Attributes
+                lPairs.Add(lAtt.Name & "=" & lAtt.Value)
+            Next
+            Return String.Join(";", lPairs.ToArray)
 
         Else
             Log.Debug.Assert( false, "Not Implemented !", "" )
@@ -87,6 +104,14 @@ Public Class WADBiTextNodes
     Public shared Function toBiTextNode( byval iParamNode as XmlElement, _
                             byval iString as String ) as Boolean
         if WADsBIXDoc.isParamNode( iParamNode ) Then
+            BExXMLShared.removeAllChildren(iParamNode)
+            Dim lText As XmlElement = iParamNode.OwnerDocument.CreateElement("bi", "text", WADConst.cNameSpaceWADBISP)
+            For Each lPair As String In iString.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim lAt As Integer = lPair.IndexOf("="c)
+                If lAt > 0 Then lText.SetAttribute(lPair.Substring(0, lAt).Trim, lPair.Substring(lAt + 1).Trim)
+            Next
+            iParamNode.AppendChild(lText)
+            Return True
 
         else
             Log.Debug.Assert( false, "Not Implemented !", "" )
@@ -110,8 +135,7 @@ Public Class WADBiTextNodes
     End Function
 
     Public Shared Function hasBiText(ByVal iNode As XmlNode) As Boolean
-
-
+        Return iNode.SelectSingleNode("bi:text", BINamespaceManager.xmlnsmgr) IsNot Nothing
     End Function
     ''' <summary>
     ''' Only parameter nodes whose name has metadata with ParamType "TEXT" qualify. Unknown names

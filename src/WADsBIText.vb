@@ -25,8 +25,7 @@ Public Class WADsBIText
     Private Shared sTextMap As New Regex("\[bi:text;([^=]+)=([a-z0-9A-Z_]+);(([^=\]]+)=([a-z0-9A-Z_]+);)?([^\]]*)]")
 
     Public Shared Function hasBWText(ByVal iNode As XmlElement) As Boolean
-
-
+        Return iNode.SelectSingleNode("descendant-or-self::bi:text", WADConst.BINamespaceManager.xmlnsmgr) IsNot Nothing
     End Function
 
 
@@ -36,7 +35,7 @@ Public Class WADsBIText
         ' accepted.
         If iXMLNode.NodeType <> XmlNodeType.Element OrElse _
            iXMLNode.LocalName <> "text" OrElse _
-           iXMLNode.NamespaceURI <> "http://xml.example/2005/01/bi/wad/bisp" Then
+           iXMLNode.NamespaceURI <> WADConst.cNameSpaceWADBISP Then
             Return False
         End If
 
@@ -125,7 +124,7 @@ Public Class WADsBIText
             lFirstTag = lFirstTag & lAtt.Name & "=" & lAtt.Value & ";"
         Next
 
-        biTextNodeToString = lFirstTag & lText & "]"
+        biTextNodeToString = lFirstTag & escapeBracket(lText) & "]"
 
     End Function
 
@@ -146,7 +145,7 @@ Public Class WADsBIText
 
         lTextValue = unEscapeBracket(lTextValue)
         Dim lElement As XmlElement
-        lElement = iAnyNode.OwnerDocument.CreateElement("bi", "text", "http://xml.example/2005/01/bi/wad/bisp")
+        lElement = iAnyNode.OwnerDocument.CreateElement("bi", "text", WADConst.cNameSpaceWADBISP)
 
         lElement.SetAttribute(lTextType, lTextTypeValue)
         ' Group 4 is empty when the optional second pair is absent.
