@@ -8,6 +8,7 @@ if ! command -v mono >/dev/null || [ ! -e /usr/lib/libgdiplus.so ] && [ ! -e /us
   DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete libgdiplus fonts-dejavu-core
 fi
 dotnet build tests/WADServices.Tests.vbproj -c Release -nologo -v q -clp:ErrorsOnly
+dotnet build examples/PreviewLayout/PreviewLayout.vbproj -c Release -nologo -v q -clp:ErrorsOnly
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 set +e
 mono "$runner" tests/bin/Release/net48/WADServices.Tests.dll -noshadow -parallel none "$@" | tee /tmp/wad-xunit.log

@@ -109,6 +109,12 @@ Partial Public Class WADImgTransformers
             sSizeErrorImage = Nothing
         End If
 
+        ' The strip that marks an inaccurate height: the separator colour fading in downwards.
+        sGradeVertical = New Bitmap(16, 14)
+        Using lG As Graphics = Graphics.FromImage(sGradeVertical), lBrush As New LinearGradientBrush(New Rectangle(0, 0, 16, 14), Color.FromArgb(0, cColorTextHeadSeparatorLine), cColorTextHeadSeparatorLine, LinearGradientMode.Vertical)
+            lG.FillRectangle(lBrush, 0, 0, 16, 14)
+        End Using
+
         Dim xDoc As New XmlDocument()
         sNSMgrRI = New XmlNamespaceManager(xDoc.NameTable)
         sNSMgrRI.AddNamespace("ri", "http://reportitem.example/bi/reportitem")
@@ -638,9 +644,9 @@ Partial Public Class WADImgTransformers
                                 TopIcon = Nothing
                             End If
                         Case "t"c
-                            ' t- sets TextsOff to False, so texts are drawn.
+                            ' t- switches the texts off.
                             If keyname.Chars(1) = "-"c Then
-                                TextsOff = False
+                                TextsOff = True
                             End If
                         Case "x"c
                             If keyname.Chars(1) = "+"c Then
@@ -685,9 +691,8 @@ Partial Public Class WADImgTransformers
 
         Friend ReadOnly Property HashKey() As String
             Get
-                ' Only fTexts(0) and fTexts(1) enter the key, so settings that differ only in
-                ' later texts reuse the same cached file.
-                Return ";" & Size.ToString & ";" & fStyle.StringKey & ":" & fStyle.Special.ToString & ";" & fStyle.Borderwidth.ToString & fTexts(0) & ";" & fTexts(1) & ";" & mKeyBG
+                ' Every text enters the key, so settings that differ in any text get their own file.
+                Return ";" & Size.ToString & ";" & fStyle.StringKey & ":" & fStyle.Special.ToString & ";" & fStyle.Borderwidth.ToString & String.Join(";", fTexts) & ";" & mKeyBG
             End Get
         End Property
 
@@ -763,18 +768,16 @@ Partial Public Class WADImgTransformers
                 End If
             End If
 
-            ' Texture.Image is read before the IsNot Nothing check below, so this path requires a
-            ' Texture. Without one the exception reaches MakeImage, which returns the unknown.gif
-            ' URL.
-            Dim theight As Integer = iImgSettings.fStyle.Texture.Image.Height
-            Dim twidth As Integer = iImgSettings.fStyle.Texture.Image.Width
-            ' CType of a Double rounds half to even. For example, height 45 and texture height 16
-            ' give 22 - 8 = 14 as the top edge of the centred texture.
-            Dim halHeight As Integer = CType(height / 2, Integer) - CType(theight / 2, Integer)
-            Dim halWidth As Integer = CType(width / 2, Integer) - CType(twidth / 2, Integer)
-            BExTrace.Write("Image Center| W:" & width & " H:" & height & " PW:" & halWidth & " PH:" & halHeight)
-
+            ' Without a Texture, as for TEXT and untyped placeholders, nothing is centred.
             If iImgSettings.fStyle.Texture IsNot Nothing Then
+                Dim theight As Integer = iImgSettings.fStyle.Texture.Image.Height
+                Dim twidth As Integer = iImgSettings.fStyle.Texture.Image.Width
+                ' CType of a Double rounds half to even. For example, height 45 and texture height 16
+                ' give 22 - 8 = 14 as the top edge of the centred texture.
+                Dim halHeight As Integer = CType(height / 2, Integer) - CType(theight / 2, Integer)
+                Dim halWidth As Integer = CType(width / 2, Integer) - CType(twidth / 2, Integer)
+                BExTrace.Write("Image Center| W:" & width & " H:" & height & " PW:" & halWidth & " PH:" & halHeight)
+
                 If halHeight > ltextoffset AndAlso halWidth > 0 Then
                     g.DrawImage(iImgSettings.fStyle.Texture.Image, New Point(halWidth, halHeight))
                 End If

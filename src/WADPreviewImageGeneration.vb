@@ -52,6 +52,23 @@ Public Class WADPreviewImageGeneration
     ''' </summary>
     Private Shared sStyles As Hashtable
 
+    ''' <summary>
+    ''' The caches, the pictures of the MIME folder (unknown.gif, as MakeImage's own fallback,
+    ''' and canvas.bmp as the default background) and the default styles.
+    ''' </summary>
+    Shared Sub New()
+        sBGImages = New Hashtable
+        sTextures = New Hashtable
+        sIconImages = New Hashtable
+        sTopIconImages = New Hashtable
+        sStyles = New Hashtable
+        sbmpUnknown = New Bitmap(BExFileServices.ResolveFilename(WADDirectories.WADMDLANGMIME & "unknown.gif"))
+        sDefaultBackgroundForAllItems = New Bitmap(BExFileServices.ResolveFilename(WADDirectories.WADMDLANGMIME & "STDIMG\canvas.bmp"))
+        sImgStyleIFrame = New BExImgStyle(cDIVIMGTYPE_IFRAME, False)
+        sImgStyleText = New BExImgStyle(cDIVIMGTYPE_TEXT, True)
+        sImgSettingsItem = New BExImgSettings(New BExImgStyle(cDIVIMGTYPE_ITEM, False))
+    End Sub
+
     'Replaces Images with REPL tag with proper preview-image. 
     'iTraceDir: for TRACING-only, Trace Directory...
     Public Shared Sub SetLayoutImages(ByVal iXMLDoc As XmlDocument, Optional ByVal iTraceDir As String = Nothing)
