@@ -3,7 +3,7 @@
 # Installs Mono (with libgdiplus and a font) from Debian's packages where it is missing.
 set -euo pipefail
 cd "$(dirname "$0")"
-if ! command -v mono >/dev/null || [ ! -e /usr/lib/libgdiplus.so ] && [ ! -e /usr/lib/x86_64-linux-gnu/libgdiplus.so.0 ]; then
+if ! dpkg -s mono-complete libgdiplus fonts-dejavu-core >/dev/null 2>&1; then
   apt-get update -q
   DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete libgdiplus fonts-dejavu-core
 fi

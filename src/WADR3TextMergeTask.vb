@@ -122,7 +122,7 @@ Public Class WADR3TextMergeTask
                 ' FrontEndDirectoryFN. For example, C:\src\a\b.htm with D:\out gives
                 ' D:\out\a\b.htm; no separator is added.
                 ldestFN = iTargetDir & lFN.Substring(Me.FrontEndDirectoryFN.Length)
-                com.sap.bi.et.common.BExFileServices.CreatePath(com.sap.bi.et.common.BExFileServices.ExtractPath(ldestFN))
+                Common.BExFileServices.CreatePath(Common.BExFileServices.ExtractPath(ldestFN))
             End If
             WADBITEXT.DocumentTextReplace(lFN, ldestFN, Me.PathPrefix)
         Next
