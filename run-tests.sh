@@ -9,7 +9,8 @@ if ! dpkg -s mono-complete libgdiplus fonts-dejavu-core >/dev/null 2>&1; then
 fi
 dotnet build tests/WADServices.Tests.vbproj -c Release -nologo -v q -clp:ErrorsOnly
 dotnet build examples/PreviewLayout/PreviewLayout.vbproj -c Release -nologo -v q -clp:ErrorsOnly
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 set +e
 mono "$runner" tests/bin/Release/net48/WADServices.Tests.dll -noshadow -parallel none "$@" | tee /tmp/wad-xunit.log
 rc=${PIPESTATUS[0]}
