@@ -32,9 +32,6 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
         ''' Puts iNew in the place of iOld and returns it.
         ''' </summary>
         Public Shared Function replaceNode(ByVal iOld As XmlNode, ByVal iNew As XmlNode) As XmlNode
-            If iNew.OwnerDocument IsNot iOld.OwnerDocument Then
-                iNew = iOld.OwnerDocument.ImportNode(iNew, True)
-            End If
             iOld.ParentNode.ReplaceChild(iNew, iOld)
             Return iNew
         End Function
@@ -116,16 +113,12 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
         Public Shared Sub SetXPATHCreating(ByVal iNode As XmlNode, ByVal iNSMgr As XmlNamespaceManager, ByVal iXPath As String, ByVal iValue As String)
             Dim lSteps As List(Of String) = SplitSteps(iXPath)
             Dim lLast As String = lSteps(lSteps.Count - 1)
-            lSteps.RemoveAt(lSteps.Count - 1)
+            If lLast.StartsWith("@") OrElse lLast = "text()" Then lSteps.RemoveAt(lSteps.Count - 1)
             Dim lEl As XmlNode = WalkCreating(iNode, iNSMgr, lSteps)
             If lLast.StartsWith("@") Then
                 CType(lEl, XmlElement).SetAttribute(lLast.Substring(1), iValue)
-            ElseIf lLast = "text()" Then
-                lEl.InnerText = iValue
             Else
-                lSteps.Clear()
-                lSteps.Add(lLast)
-                WalkCreating(lEl, iNSMgr, lSteps).InnerText = iValue
+                lEl.InnerText = iValue
             End If
         End Sub
 

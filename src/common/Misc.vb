@@ -10,21 +10,17 @@ Namespace Global.com.sap.bi.et.common
         Public Const cRegistryRoot As String = "Software\WADServices"
 
         Public Shared Function RegistryGetBool(ByVal iSection As String, ByVal iName As String, ByVal iDefault As Boolean) As Boolean
-            Try
-                Using lKey As RegistryKey = Registry.CurrentUser.OpenSubKey(cRegistryRoot & "\" & iSection)
-                    If lKey Is Nothing Then Return iDefault
-                    Dim lValue As Object = lKey.GetValue(iName)
-                    If lValue Is Nothing Then Return iDefault
-                    Select Case lValue.ToString.Trim.ToUpper
-                        Case "1", "TRUE", "X", "YES"
-                            Return True
-                        Case "0", "FALSE", "", "NO"
-                            Return False
-                    End Select
-                End Using
-            Catch ex As Exception
-                appl.Log.Debug.Exception("Registry setting " & iSection & "\" & iName, ex)
-            End Try
+            Using lKey As RegistryKey = Registry.CurrentUser.OpenSubKey(cRegistryRoot & "\" & iSection)
+                If lKey Is Nothing Then Return iDefault
+                Dim lValue As Object = lKey.GetValue(iName)
+                If lValue Is Nothing Then Return iDefault
+                Select Case lValue.ToString.Trim.ToUpper
+                    Case "1", "TRUE", "X", "YES"
+                        Return True
+                    Case "0", "FALSE", "", "NO"
+                        Return False
+                End Select
+            End Using
             Return iDefault
         End Function
 
