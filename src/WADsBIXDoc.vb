@@ -156,6 +156,10 @@ Public Class WADsBIXDoc
                     Next
                     Dim paramnode As XmlNode = iBodyNode.LastChild
                     iBodyNode.InsertAfter(CloneNode, paramnode)
+                    ' The params moved with the copy; only the other content stays in place.
+                    For Each pTagNode In pParentNode.ChildNodes.Cast(Of XmlNode).Where(AddressOf WADsBIXDoc.isParamNode).ToList()
+                        pParentNode.RemoveChild(pTagNode)
+                    Next
                     BExXMLServices.BExXMLShared.StripNode(pParentNode)
                     bAltered = True
                 End If
@@ -457,9 +461,9 @@ Public Class WADsBIXDoc
         ' ImportNode copies them deeply and IFrom is unchanged, since a node of another
         ' document cannot be appended without import.
         If iTo.OwnerDocument Is IFrom.OwnerDocument Then
-            For Each st As XmlNode In IFrom.ChildNodes
-                iTo.AppendChild(st)
-            Next
+            While IFrom.FirstChild IsNot Nothing
+                iTo.AppendChild(IFrom.FirstChild)
+            End While
         Else
             For Each st As XmlNode In IFrom.ChildNodes
                 iTo.AppendChild(iTo.OwnerDocument.ImportNode(st, True))
@@ -865,9 +869,9 @@ Public Class WADsBIXDoc
                     ' The pattern is anchored at the start and the character after "<" may not
                     ' be "?", so the text must begin with the root tag; a leading processing
                     ' instruction leaves the text unchanged.
-                    newstr = Regex.Replace(aParsedString, "^\s*(<[^?][^>]+)/>", "$1 xmlns:" & n & "=""" & ns & """ />")
+                    newstr = Regex.Replace(aParsedString, "^\s*(<[^?](?:[^>""']|""[^""]*""|'[^']*')+)/>", "$1 xmlns:" & n & "=""" & ns & """ />")
                 Else
-                    newstr = Regex.Replace(aParsedString, "^\s*(<[^?][^>]+)>", "$1 xmlns:" & n & "=""" & ns & """ >")
+                    newstr = Regex.Replace(aParsedString, "^\s*(<[^?](?:[^>""']|""[^""]*""|'[^']*')+)>", "$1 xmlns:" & n & "=""" & ns & """ >")
                 End If
                 ' An unchanged text means the declaration could not be placed; the original
                 ' exception is rethrown so the retry cannot run again on the same text.
@@ -1717,12 +1721,12 @@ Public Class WADsBIXDoc
             Case Else
                 ' With proposals on, known item types map to their short names, e.g.
                 ' "CHART_ITEM" becomes "CHA".
-                If wadconst.PubSettings.AppSettings.ShortNameProposals Then
+                If wadconst.PubSettings.AppSettings.ShortNameProposals AndAlso Not String.IsNullOrEmpty(iPrefix) Then
                     iPrefix = GetShortNameProposal(iPrefix)
                 End If
         End Select
-        ' An empty prefix becomes "ITEM".
-        If iPrefix.Length <= 0 Then
+        ' An empty or missing prefix becomes "ITEM".
+        If String.IsNullOrEmpty(iPrefix) Then
             iPrefix = "ITEM"
         End If
         If iPrefix.Length > 27 Then

@@ -104,6 +104,7 @@ Public Class BIXDocContextTests
         Assert.Equal("DP", lMoved.GetAttribute("name"))
         Assert.Equal(1, lMoved.ChildNodes.Count)
         Assert.Same(lDoc.DocumentElement, lBody.ParentNode)
+        Assert.Null(Sel(lDoc.DocumentElement, "bi:param"))
         Assert.False(WADsBIXDoc.Simple.AlterDpNodePositionsIfNecessary(lBody))
     End Sub
 

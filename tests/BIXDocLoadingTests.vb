@@ -13,6 +13,9 @@ Public Class BIXDocLoadingTests
         WADsBIXDoc.LoadXMLForcingNamespaces(lDoc, lText)
         Assert.Equal(BINamespaceManager.WADNamespaceURI, lDoc.DocumentElement.NamespaceURI)
         Assert.Contains("xmlns:bi=", lText)
+        lDoc = WADsBIXDoc.LoadXMLForcingNamespaces("<bi:item name='X' caption='a>b'><bi:param name='Y'/></bi:item>")
+        Assert.Equal(BINamespaceManager.WADNamespaceURI, lDoc.DocumentElement.NamespaceURI)
+        Assert.Equal("a>b", lDoc.DocumentElement.GetAttribute("caption"))
     End Sub
 
     <Fact>

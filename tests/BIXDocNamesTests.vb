@@ -37,6 +37,8 @@ Public Class BIXDocNamesTests
         Assert.Equal("CHA_2", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "CHART_ITEM"))
         Assert.Equal("QNW_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "QUITE_NEW_WIDGET"))
         Assert.Equal("DP_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.DPName, "SELECTOR_DATA_PROVIDER"))
+        Assert.Equal("ITEM_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName))
+        Assert.Equal("ITEM_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, ""))
     End Sub
 
     <Fact>
@@ -46,6 +48,7 @@ Public Class BIXDocNamesTests
             Dim lDoc As XmlDocument = Doc("<bi:t/>")
             Assert.Equal("CHART_ITEM_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "CHART_ITEM"))
             Assert.Equal("ABCDEFGHIJKLMNOPQRSTUVWXYZ0_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123"))
+            Assert.Equal("ITEM_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName))
         Finally
             PubSettings.AppSettings.ShortNameProposals = True
         End Try

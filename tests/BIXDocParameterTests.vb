@@ -97,6 +97,10 @@ Public Class BIXDocParameterTests
         Assert.NotNull(Sel(lTo, "bi:param[@name='NEW']"))
         Assert.NotNull(lTo.SelectSingleNode("other"))
         Assert.NotNull(Sel(lFrom, "bi:param[@name='NEW']"))
+        Dim lDoc As XmlDocument = Doc("<bi:t><bi:item name='T'/><bi:item name='F'><bi:param name='N1'/><bi:param name='N2'/><bi:param name='N3'/></bi:item></bi:t>")
+        WADsBIXDoc.CopyBIParamReplacing(lDoc.DocumentElement.FirstChild, lDoc.DocumentElement.LastChild)
+        Assert.Equal("N1N2N3", String.Concat(From n As XmlElement In lDoc.DocumentElement.FirstChild.ChildNodes Select n.GetAttribute("name")))
+        Assert.False(lDoc.DocumentElement.LastChild.HasChildNodes)
     End Sub
 
     <Fact>
