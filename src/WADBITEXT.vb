@@ -90,8 +90,8 @@ Public Class WADBITEXT
                     End If
                 End If
                 ' Every matching text element becomes a plain text node, with or without a lookup,
-                ' so any markup inside it is flattened to its text.
-                BExXMLShared.replaceWithTextNode(CType(iXMLNode, XmlElement), lCurrText)
+                ' so any markup inside it is flattened to its text; the handling goes on after it.
+                ReplaceTexts(BExXMLShared.replaceWithTextNode(CType(iXMLNode, XmlElement), lCurrText).NextSibling)
             Else
                 ReplaceTexts( iXMLNode.FirstChild() )
                 ReplaceTexts(iXMLNode.NextSibling)

@@ -225,7 +225,7 @@ Public Partial Class WADsMessages
                             Case Else
                                 Log.Debug.Fail("strange Parameter index " & iNode.OuterXml, "")
                                 If lParCount < 5 Then
-                                    lMsg.Params(lParCount) = lChildNode.GetAttribute("text")
+                                    lMsg.Params(lParCount - 1) = lChildNode.GetAttribute("text")
                                 End If
                         End Select
                     End If

@@ -43,7 +43,7 @@ Namespace com.sap.bi.et.Communication
 
         Public Shared Function BWMessageLongText(ByVal iClass As String, ByVal iNo As String, ByVal iDefault As String, ByVal iParams() As String) As String
             Dim lCols() As String = Lookup(iClass, iNo)
-            If lCols Is Nothing OrElse lCols.Length < 4 Then Return iDefault
+            If lCols Is Nothing OrElse lCols.Length < 4 OrElse lCols(3) = String.Empty Then Return iDefault
             Return ReplaceParametersAsInMessages(lCols(3), iParams)
         End Function
 

@@ -63,7 +63,7 @@ Public Class MessagesTests
         Dim lDoc As BExXMLDoc = Nothing
         WADsMessages.AddMessage(lDoc, New WADsMessages.XMLMsg("ERROR", "CL", "1", "x", "y"))
         WADsMessages.AddMessages(lDoc, Source("<m:message msgtype='S' text='&amp;1 and &amp;2' nodeAddress='n1'><m:par nr='1' text='one'/><m:par nr='2' text='two'/></m:message>" &
-                                              "<m:message msgtype='A'/><m:message msgtype='W'/><m:message msgtype='?'/>"))
+                                              "<m:message msgtype='A'/><m:message msgtype='W'/><m:message msgtype='?'/><m:message text='Hi &amp;1'><m:par text='X'/></m:message>"))
         Dim lList As IList = WADsMessages.AsIList(lDoc)
         Dim lStates() As BExSBMsg.EnumBEXSBState = {BExSBMsg.EnumBEXSBState.BEXSBSTATEError, BExSBMsg.EnumBEXSBState.BEXSBSTATESuccess,
             BExSBMsg.EnumBEXSBState.BEXSBSTATEAbend, BExSBMsg.EnumBEXSBState.BEXSBSTATEWarning, BExSBMsg.EnumBEXSBState.BEXSBSTATEInfo}
@@ -72,6 +72,8 @@ Public Class MessagesTests
         Next
         Assert.Equal("one and two", CType(lList(1), BExSBMsg).MsgDisplayText)
         Assert.Equal("n1", lList(1).NodeAdress)
+        Assert.Equal("X", Sel(lDoc.DocumentElement.LastChild, "bi:par[@nr='1']").GetAttribute("text"))
+        Assert.Equal("Hi X", CType(lList(5), BExSBMsg).MsgDisplayText)
     End Sub
 
     <Fact>

@@ -69,7 +69,8 @@ Public Class TextTests
         "<m><bi:text type='MESSAGE' MSGCLASS='CL' msgno='001'>old</bi:text></m>" &
         "<l><bi:text type='MESSAGELONG' MSGCLASS='CL' msgno='001'>old</bi:text></l>" &
         "<n><bi:text REPORTNAME='R' key='NOPE'>kept</bi:text></n>" &
-        "<u><bi:text>plain <b>bold</b></bi:text></u></root>"
+        "<u><bi:text>plain <b>bold</b></bi:text></u>" &
+        "<s><bi:text MSGCLASS='CL' key='001' type='MESSAGE'>a</bi:text> and <bi:text REPORTNAME='R' key='K'>b</bi:text><i><bi:text REPORTNAME='R' key='K'>c</bi:text></i></s></root>"
 
     <Fact>
     Public Sub TranslateDirectoryReplacesTheTextsOfEachFileIntoTheTarget()
@@ -84,7 +85,7 @@ Public Class TextTests
         For Each lFN As String In {Path.Combine(lTgt, "a.xml"), Path.Combine(lTgt, "sub", "b.xml")}
             Dim lOut As New XmlDocument
             lOut.Load(lFN)
-            Assert.Equal("report|short|long|kept|plain bold", String.Join("|", From n As XmlNode In lOut.DocumentElement.ChildNodes Select n.InnerXml))
+            Assert.Equal("report|short|long|kept|plain bold|short and report<i>report</i>", String.Join("|", From n As XmlNode In lOut.DocumentElement.ChildNodes Select n.InnerXml))
         Next
         Assert.False(File.Exists(Path.Combine(lTgt, "sub", "c.xml")))
         Assert.Equal(cKeyed, File.ReadAllText(Path.Combine(lSrc, "a.xml")))
