@@ -5,11 +5,11 @@ Partial Public Class WADImgTransformers
     Partial Public Class BExImgStyle
 
         ''' <summary>
-        ''' A copy of iCopyFrom (see CopyFrom) under the key iKey.
+        ''' A copy of iCopyFrom (see CopyFrom), under the key iKey when one is given.
         ''' </summary>
         Friend Sub New(ByVal iCopyFrom As BExImgStyle, ByVal iKey As String)
             CopyFrom(iCopyFrom)
-            SetKey(iKey)
+            If iKey <> String.Empty Then SetKey(iKey)
         End Sub
 
         ''' <summary>

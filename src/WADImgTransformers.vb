@@ -741,10 +741,12 @@ Partial Public Class WADImgTransformers
             width = .Size.Width
             height = .Size.Height
 
-            If iImgSettings.fStyle.BGImage IsNot Nothing Then
+            ' A DynamicBGImage takes the place of the style's BGImage, as in MakeImage.
+            Dim lBG As TextureBrush = If(.DynamicBGImage, .fStyle.BGImage)
+            If lBG IsNot Nothing Then
                 ' The image is scaled to 100 px beyond each size, so the part past the right and
                 ' bottom edges is clipped.
-                g.DrawImage(iImgSettings.fStyle.BGImage.Image, 0, 0, width + 100, height + 100)
+                g.DrawImage(lBG.Image, 0, 0, width + 100, height + 100)
             End If
 
             Dim ltextoffset As Integer = 0

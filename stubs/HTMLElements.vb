@@ -69,8 +69,24 @@ Namespace mshtml
         Inherits HTMLElement
         Implements IHTMLImgElement
 
+        ' As in the engine, width and height reflect the attributes of the same names.
         Public Property width() As Integer Implements IHTMLImgElement.width
+            Get
+                Return CInt(Val(getAttribute("width")))
+            End Get
+            Set(ByVal value As Integer)
+                setAttribute("width", value)
+            End Set
+        End Property
+
         Public Property height() As Integer Implements IHTMLImgElement.height
+            Get
+                Return CInt(Val(getAttribute("height")))
+            End Get
+            Set(ByVal value As Integer)
+                setAttribute("height", value)
+            End Set
+        End Property
     End Class
 
     Public Class HTMLDivElement

@@ -68,6 +68,13 @@ Public Class PreviewElementTests
         Using lBmp As Bitmap = PictureOf(lImg)
             Assert.Equal(New Size(298, 45), lBmp.Size)
         End Using
+        Dim lNumber As HTMLImgElement = Img("ITEM", 50, 20)
+        lNumber.setAttribute("fixwidth", "250")
+        WADPreviewImageGeneration.MakeLayoutImage(lNumber)
+        Using lBmp As Bitmap = PictureOf(lNumber)
+            Assert.Equal(250, lBmp.Width)
+        End Using
+        Assert.False(WADPreviewImageGeneration.MakeLayoutImage(lNumber))
     End Sub
 
     <Fact>

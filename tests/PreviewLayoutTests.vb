@@ -33,7 +33,9 @@ Public Class PreviewLayoutTests
             "<div type='DATA_PROVIDER' id='dp' style='width:90px; background-image:url(old.gif)' osrc='" & Folder & "chart_prev.gif' width='90' height='50' text0='DP'/>" &
             "<img id='iframe' type='IFRAME' src='http://host/page' width='200' height='60' text0='x'/>" &
             "<img id='text' type='TEXT' width='200' height='100' text0='Text'/>" &
-            "<img id='none' width='120' height='40' text0='None'/>")
+            "<img id='none' width='120' height='40' text0='None'/><img id='text2' type='TEXT' width='120' height='40' text0='None'/>" &
+            "<img id='frame2' type='IFRAME' src='file://" & Folder & "chart_prev.gif' width='200' height='100'/>" &
+            "<img id='item2' type='ITEM' src='file://" & Folder & "chart_prev.gif' width='200' height='100'/>")
         AssertPicture(Holder(lDoc, "item"), 300, 200)
         AssertPicture(Holder(lDoc, "dp"), 90, 50)
         AssertPicture(Holder(lDoc, "iframe"), 200, 60)
@@ -45,6 +47,10 @@ Public Class PreviewLayoutTests
         Next
         ' "iframe src=" stands before text0, so the first text reaches far to the right
         Assert.True(TextShown(Holder(lDoc, "iframe"), New Rectangle(60, 0, 40, 20)))
+        Assert.NotEqual(PictureFile(Holder(lDoc, "none")), PictureFile(Holder(lDoc, "text2")))
+        Using lItem As Bitmap = Picture(Holder(lDoc, "item2"))
+            Assert.True(Near(lItem.GetPixel(0, 60), Color.SteelBlue))
+        End Using
     End Sub
 
     <Fact>
@@ -111,10 +117,17 @@ Public Class PreviewLayoutTests
 
     <Fact>
     Public Sub SP8BackendCentresTheTextureAndTakesTheBackgroundBySetting()
+        Dim lKey As String = WADDynamicImageCache.GenerateKey()
+        Dim lBmp As New Bitmap(50, 50)
+        Using lG As Graphics = Graphics.FromImage(lBmp)
+            lG.Clear(Color.Cyan)
+        End Using
+        WADDynamicImageCache.StoreImage(lKey, lBmp)
         Backend.isMinimumSP8 = True
         Try
             Dim lOn As XmlDocument = Render("<img id='on' type='ITEM' src='" & Folder & "sp8_bg.gif' width='200' height='100' text0='T' stylestring='i-'/>" &
-                                            "<img id='text' type='TEXT' width='200' height='30' text0='T'/>")
+                                            "<img id='text' type='TEXT' width='200' height='30' text0='T'/>" &
+                                            "<img id='dyn' type='ITEM' src='" & Folder & "sp8_bg.gif' width='200' height='100' dynbgimagekey='" & lKey & "'/>")
             SetDefaultBackgrounds("0")
             Dim lOff As XmlDocument = Render("<img id='off' type='ITEM' src='file://" & Folder & "sp8_bg.gif' width='200' height='100' text0='T'/>")
             Using lPicOn As Bitmap = Picture(Holder(lOn, "on")), lPicOff As Bitmap = Picture(Holder(lOff, "off"))
@@ -123,6 +136,9 @@ Public Class PreviewLayoutTests
                 Assert.True(Near(lPicOn.GetPixel(3, 4), Color.Magenta))
                 Assert.False(Near(lPicOn.GetPixel(150, 80), Color.Yellow))
                 Assert.True(Near(lPicOff.GetPixel(150, 80), Color.Yellow))
+            End Using
+            Using lPicDyn As Bitmap = Picture(Holder(lOn, "dyn"))
+                Assert.True(Near(lPicDyn.GetPixel(150, 80), Color.Cyan))
             End Using
             AssertPicture(Holder(lOn, "text"), 200, 30)
             Assert.True(TextShown(Holder(lOn, "text"), cTextArea))
