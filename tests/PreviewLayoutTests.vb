@@ -99,14 +99,22 @@ Public Class PreviewLayoutTests
         AssertPicture(Holder(lDoc, "h10-%|w20-300|x+|c-"), 200, 100)
     End Sub
 
-    <Fact>
-    Public Sub ADynamicBackgroundFromTheCacheIsDrawn()
+    ''' <summary>
+    ''' Stores a cyan bitmap in the dynamic image cache and returns its key.
+    ''' </summary>
+    Private Shared Function StoreCyanBackground() As String
         Dim lKey As String = WADDynamicImageCache.GenerateKey()
         Dim lBmp As New Bitmap(50, 50)
         Using lG As Graphics = Graphics.FromImage(lBmp)
             lG.Clear(Color.Cyan)
         End Using
         WADDynamicImageCache.StoreImage(lKey, lBmp)
+        Return lKey
+    End Function
+
+    <Fact>
+    Public Sub ADynamicBackgroundFromTheCacheIsDrawn()
+        Dim lKey As String = StoreCyanBackground()
         Dim lDoc As XmlDocument = Render("<img id='d' type='ITEM' src='" & Folder & "chart_prev.gif' width='100' height='100' dynbgimagekey='" & lKey & "'/>")
         Using lPic As Bitmap = Picture(Holder(lDoc, "d"))
             Assert.True(Near(lPic.GetPixel(45, 45), Color.Cyan))
@@ -117,12 +125,7 @@ Public Class PreviewLayoutTests
 
     <Fact>
     Public Sub SP8BackendCentresTheTextureAndTakesTheBackgroundBySetting()
-        Dim lKey As String = WADDynamicImageCache.GenerateKey()
-        Dim lBmp As New Bitmap(50, 50)
-        Using lG As Graphics = Graphics.FromImage(lBmp)
-            lG.Clear(Color.Cyan)
-        End Using
-        WADDynamicImageCache.StoreImage(lKey, lBmp)
+        Dim lKey As String = StoreCyanBackground()
         Backend.isMinimumSP8 = True
         Try
             Dim lOn As XmlDocument = Render("<img id='on' type='ITEM' src='" & Folder & "sp8_bg.gif' width='200' height='100' text0='T' stylestring='i-'/>" &
