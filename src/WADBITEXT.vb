@@ -32,8 +32,9 @@ Public Class WADBITEXT
     End Function
 
     ''' <summary>
-    ''' On failure the error is logged, and when the target name differs the source is copied
-    ''' unchanged, so the target file still exists afterwards.
+    ''' True when the file was translated. On failure the error is logged and False returned, and
+    ''' when the target name differs the source is copied unchanged over the target, so the target
+    ''' file still exists afterwards.
     ''' </summary>
     Public Shared Function DocumentTextReplace(ByVal iOldFN As String, ByVal iNewFN As String, _
             Optional ByVal iPathPrefix As String = "") As Boolean
@@ -48,12 +49,13 @@ Public Class WADBITEXT
             ReplaceTexts(ldoc.DocumentElement)
 
             ldoc.Save(iNewFN)
+            Return True
         Catch lexc As Exception
             Log.Debug.Assert(False, "TRANSLATE FAILED! ", "")
             Log.Debug.Exception("Translating file " & iOldFN & " Failed : ", lexc)
             If iOldFN <> iNewFN Then
                 'module was not changed, so create at least the file
-                System.IO.File.Copy(iOldFN, iNewFN)
+                System.IO.File.Copy(iOldFN, iNewFN, True)
             End If
         End Try
 
@@ -105,8 +107,8 @@ Public Class WADBITEXT
     End Sub
 
     ''' <summary>
-    ''' The type attribute takes precedence. Attribute names are case-sensitive: this checks
-    ''' lowercase msgclass, so an element with only MSGCLASS falls through to REPORT.
+    ''' The type attribute takes precedence; else a message class, msgclass or MSGCLASS as
+    ''' getTextKey1ReportNameMsgClass reads it, makes a short message.
     ''' </summary>
     Private Shared Function GetTXTType(ByVal iEL As XmlElement) As EnumTXTType
         If iEL.HasAttribute("type") AndAlso _
@@ -118,7 +120,7 @@ Public Class WADBITEXT
             Return EnumTXTType.MESSAGESHORT
         End If
         'OR aLSE use the MsgClass attribute !
-        If iEL.HasAttribute("msgclass") Then
+        If iEL.HasAttribute("msgclass") OrElse iEL.HasAttribute("MSGCLASS") Then
             Return EnumTXTType.MESSAGESHORT
         End If
         Return EnumTXTType.REPORT

@@ -5,7 +5,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Collects files, extracts their translatable texts, and writes the files back with the texts
-''' replaced. FileList only grows, so repeated runs on one instance add the same files again.
+''' replaced. Each run queues only the files that it collected itself.
 ''' </summary>
 Public Class WADR3TextMergeTask
     Dim mFEDirFN As String
@@ -100,6 +100,7 @@ Public Class WADR3TextMergeTask
 
     Public Sub ExtractTranslationRequest()
         Dim lFN As String
+        FileList.Clear()
         For Each lFN In FullFileList
             ' Only files for which extraction returns True are queued for replacing.
             If ExtractBiText(lFN, Me.PathPrefix) Then

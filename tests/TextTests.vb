@@ -74,14 +74,16 @@ Public Class TextTests
 
     <Fact>
     Public Sub TranslateDirectoryReplacesTheTextsOfEachFileIntoTheTarget()
-        Dim lSrc As String = Path.Combine(Path.GetTempPath(), "wadsrc" & Guid.NewGuid.ToString("N"))
-        Dim lTgt As String = lSrc & "_out"
+        Dim lBase As String = Path.Combine(Path.GetTempPath(), "wadsrc" & Guid.NewGuid.ToString("N"))
+        Dim lSrc As String = Path.Combine(lBase, "s1")
+        Dim lTgt As String = Path.Combine(lBase, "t1")
         Directory.CreateDirectory(Path.Combine(lSrc, "sub"))
         File.WriteAllText(Path.Combine(lSrc, "a.xml"), cKeyed)
         File.WriteAllText(Path.Combine(lSrc, "sub", "b.xml"), cKeyed)
         File.WriteAllText(Path.Combine(lSrc, "sub", "c.xml"), "<root><bi:x xmlns:bi='" & BINamespaceManager.WADNamespaceURI & "'/></root>")
+        Dim lTask As New WADR3TextMergeTask("")
         WithBackendTexts(New String() {"R" & vbTab & "K" & vbTab & "report", "CL" & vbTab & "001" & vbTab & "short" & vbTab & "long"},
-            Sub() Call New WADR3TextMergeTask("").TranslateDirectory(lSrc, New String() {"*.xml", "a*"}, lTgt))
+            Sub() lTask.TranslateDirectory(lSrc, New String() {"*.xml", "a*"}, lTgt))
         For Each lFN As String In {Path.Combine(lTgt, "a.xml"), Path.Combine(lTgt, "sub", "b.xml")}
             Dim lOut As New XmlDocument
             lOut.Load(lFN)
@@ -89,6 +91,12 @@ Public Class TextTests
         Next
         Assert.False(File.Exists(Path.Combine(lTgt, "sub", "c.xml")))
         Assert.Equal(cKeyed, File.ReadAllText(Path.Combine(lSrc, "a.xml")))
+        ' A second run of the same task writes only the files of its own folder.
+        Directory.CreateDirectory(Path.Combine(lBase, "src2"))
+        File.WriteAllText(Path.Combine(lBase, "src2", "x.xml"), cKeyed)
+        lTask.TranslateDirectory(Path.Combine(lBase, "src2"), New String() {"*.xml"}, Path.Combine(lBase, "t2"))
+        Assert.Equal("s1/a.xml|s1/sub/b.xml|s1/sub/c.xml|src2/x.xml|t1/a.xml|t1/sub/b.xml|t2/x.xml",
+                     String.Join("|", From f In Directory.GetFiles(lBase, "*", SearchOption.AllDirectories) Order By f Select f.Substring(lBase.Length + 1)))
     End Sub
 
     <Fact>
