@@ -750,7 +750,7 @@ Public Class WADsBIXDoc
 
             ' may want to copy attribs but not deep
             If iParamNode.GetAttribute("value") <> String.Empty AndAlso pn.GetAttribute("value") <> iParamNode.GetAttribute("value") Then
-                Log.Push(Log.Level.Warning, "$ overwriting value: " & vbNewLine & iParamNode.OuterXml & " with value of " & vbNewLine & iParamNode.OuterXml, Nothing)
+                Log.Push(Log.Level.Warning, "$ overwriting value: " & vbNewLine & pn.OuterXml & " with value of " & vbNewLine & iParamNode.OuterXml, Nothing)
                 pn.SetAttribute("value", iParamNode.GetAttribute("value"))
             End If
 
@@ -2100,7 +2100,7 @@ Public Class WADsBIXDoc
             sID = iXMLNode.GetAttribute("id", "")
 
             If sID = "" Then
-                sID = iXMLNode.GetAttribute("name", BINamespaceManager.WADNamespaceURI)
+                sID = iXMLNode.GetAttribute("name", "")
             End If
 
             If sID <> String.Empty Then

@@ -92,7 +92,7 @@ Public Class BIXDocContextTests
         Dim lDoc As XmlDocument = Doc("<bi:t><x/><bi:item name='A'/><bi:item name='B'><bi:param name='P'/></bi:item></bi:t>")
         Dim lParam As XmlElement = Sel(lDoc, "//bi:param")
         Assert.Equal("bi:t[1|1|]/bi:item[2|3|@id='B']/bi:param[1|1|@name='P']", WADsBIXDoc.WADTagLocation.GetTagLocation(lParam))
-        Assert.Equal("bi:t[1|1|]/bi:item[2|3|]/bi:param[1|1|]", WADsBIXDoc.WADTagLocation.GetTagLocation(lParam.CreateNavigator()))
+        Assert.Equal("bi:t[1|1|]/bi:item[2|3|@id='B']/bi:param[1|1|@id='P']", WADsBIXDoc.WADTagLocation.GetTagLocation(lParam.CreateNavigator()))
     End Sub
 
     <Fact>
