@@ -77,7 +77,6 @@ Partial Public Class WADImgTransformers
     Private Shared sStringFormatLA As New StringFormat(StringFormatFlags.LineLimit)
 
     Private Shared sFontStyle As New FontStyle
-    Private Shared sCanvas As Bitmap
 
     Private Shared sGenImages As Hashtable
     Friend Shared sGradeVertical As Image
@@ -225,10 +224,11 @@ Partial Public Class WADImgTransformers
         dx0 = iImgSettings.Size.Width
         dy0 = iImgSettings.Size.Height
 
-        sCanvas = New Bitmap(simg, New System.Drawing.Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
+        ' Each call draws on a canvas of its own, so callers at the same time do not share one.
+        Dim lCanvas As Bitmap = New Bitmap(simg, New System.Drawing.Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
         'Png has no palette so set dummy
-        sCanvas.Palette = simg.Palette
-        g = Graphics.FromImage(sCanvas)
+        lCanvas.Palette = simg.Palette
+        g = Graphics.FromImage(lCanvas)
 
         ' With StretchPreview the fill is skipped and the scaled canvas.bmp shows through.
         If Not iImgSettings.fStyle.StretchPreview Then
@@ -274,6 +274,7 @@ Partial Public Class WADImgTransformers
             ' on the canvas. For example, b = 4 covers 0 to 4 on the left and dx0 - 4 to dx0 on
             ' the right.
             g.DrawRectangle(p, New Rectangle(b \ 2, b \ 2, dx0 - b, dy0 - b))
+            p.Dispose()
         End If
         lBorder = iImgSettings.fStyle.Borderwidth
 
@@ -394,19 +395,19 @@ Partial Public Class WADImgTransformers
         End If
 
         ' sCNT is shared and never reset, so file names are told apart only by this running count
-        ' within the process.
-        sCNT = sCNT + 1
-        lFilename = iImageFilePrefix + "genbmp" + sCNT.ToString + ".png"
+        ' within the process; each call takes its own number.
+        Dim lCNT As Integer = Threading.Interlocked.Increment(sCNT)
+        lFilename = iImageFilePrefix + "genbmp" + lCNT.ToString + ".png"
 
         If BExTrace.TrcApp.TraceVerbose AndAlso itracedir <> String.Empty Then
             Log.Push("generating image " & lFilename)
             BExFileServices.CreatePath(BExFileServices.ExtractPath(itracedir & lFilename))
-            sCanvas.Save(BExFileServices.ResolveFilename(itracedir & lFilename), Drawing.Imaging.ImageFormat.Gif)
+            lCanvas.Save(BExFileServices.ResolveFilename(itracedir & lFilename), Drawing.Imaging.ImageFormat.Png)
         End If
 
-        SyncLock sCanvas
-            sCanvas.Save(iTargetDirFN & lFilename, Drawing.Imaging.ImageFormat.Png)
-        End SyncLock
+        lCanvas.Save(iTargetDirFN & lFilename, Drawing.Imaging.ImageFormat.Png)
+        g.Dispose()
+        lCanvas.Dispose()
 
         ' Checked again because another caller can add the same key between the lookup above and
         ' here, and Hashtable.Add throws on a duplicate key.
@@ -712,9 +713,9 @@ Partial Public Class WADImgTransformers
             Return Nothing
         End If
 
-        sCanvas = New Bitmap(simg, New System.Drawing.Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
-        sCanvas.Palette = simg.Palette
-        Dim g As Graphics = Graphics.FromImage(sCanvas)
+        Dim lCanvas As Bitmap = New Bitmap(simg, New System.Drawing.Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
+        lCanvas.Palette = simg.Palette
+        Dim g As Graphics = Graphics.FromImage(lCanvas)
         Dim lStringFormat As New StringFormat
         lStringFormat.Alignment = StringAlignment.Near
         lStringFormat.LineAlignment = StringAlignment.Near
@@ -891,24 +892,25 @@ Partial Public Class WADImgTransformers
             If iImgSettings.fStyle.Borderwidth > 0 Then
                 p = New System.Drawing.Pen(iImgSettings.fStyle.BorderColor, iImgSettings.fStyle.Borderwidth)
                 g.DrawRectangle(p, New Rectangle(b \ 2, b \ 2, width - b, height - b))
+                p.Dispose()
             End If
 
 
         End With
 
-        sCNT = sCNT + 1
+        Dim lCNT As Integer = Threading.Interlocked.Increment(sCNT)
         Dim result As String
         ' With iInPlace, iTargetDirFN is the complete file path and the counter does not appear in
         ' the name.
         If iInPlace Then
             result = iTargetDirFN
         Else
-            result = iTargetDirFN & iImageFilePrefix & "genbmp" & sCNT.ToString & ".png"
+            result = iTargetDirFN & iImageFilePrefix & "genbmp" & lCNT.ToString & ".png"
         End If
 
-        SyncLock sCanvas
-            sCanvas.Save(result, Drawing.Imaging.ImageFormat.Png)
-        End SyncLock
+        lCanvas.Save(result, Drawing.Imaging.ImageFormat.Png)
+        g.Dispose()
+        lCanvas.Dispose()
 
         ' Returns the path from the last occurrence of iImageFilePrefix onward. With iInPlace the
         ' prefix must occur in iTargetDirFN; otherwise LastIndexOf gives -1, Substring throws, and

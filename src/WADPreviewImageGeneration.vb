@@ -40,7 +40,8 @@ Public Class WADPreviewImageGeneration
 
     ''' <summary>
     ''' These per-URL caches hold brushes and bitmaps for the life of the process. Nothing in this
-    ''' class removes entries, and Nothing can be a stored value.
+    ''' class removes entries, and Nothing can be a stored value. They are synchronized and stored
+    ''' into by key, so two callers that load the same URL at once both succeed.
     ''' </summary>
     Private Shared sBGImages As Hashtable
     Private Shared sTextures As Hashtable
@@ -57,11 +58,11 @@ Public Class WADPreviewImageGeneration
     ''' and canvas.bmp as the default background) and the default styles.
     ''' </summary>
     Shared Sub New()
-        sBGImages = New Hashtable
-        sTextures = New Hashtable
-        sIconImages = New Hashtable
-        sTopIconImages = New Hashtable
-        sStyles = New Hashtable
+        sBGImages = Hashtable.Synchronized(New Hashtable)
+        sTextures = Hashtable.Synchronized(New Hashtable)
+        sIconImages = Hashtable.Synchronized(New Hashtable)
+        sTopIconImages = Hashtable.Synchronized(New Hashtable)
+        sStyles = Hashtable.Synchronized(New Hashtable)
         sbmpUnknown = New Bitmap(BExFileServices.ResolveFilename(WADDirectories.WADMDLANGMIME & "unknown.gif"))
         sDefaultBackgroundForAllItems = New Bitmap(BExFileServices.ResolveFilename(WADDirectories.WADMDLANGMIME & "STDIMG\canvas.bmp"))
         sImgStyleIFrame = New BExImgStyle(cDIVIMGTYPE_IFRAME, False)
@@ -186,16 +187,16 @@ Public Class WADPreviewImageGeneration
             End If
         End If
 
-        ' A "100%" width takes the parent's computed width minus 2, e.g. a parent width of "300"
-        ' gives 298. Only a bare integer parses; any other value ends in the empty Catch and keeps
-        ' the rendered width.
+        ' A "100%" width takes the parent's computed width minus 2, e.g. a parent width of "300px"
+        ' gives 298. Only an integer, with or without "px", parses; any other value ends in the
+        ' empty Catch and keeps the rendered width.
         If lNewWidth = -2 Then
             Dim lstringWidth As String
             Dim lParentWidth As Integer
             Try
 
                 lstringWidth = CType(d.parentElement, IHTMLElement2).currentStyle.width
-                lParentWidth = Integer.Parse(lstringWidth)
+                lParentWidth = Integer.Parse(lstringWidth.ToLower.Replace("px", ""))
                 lWidth = lParentWidth - 2
                 setWidth(cImgEl, lWidth)
 
@@ -772,12 +773,14 @@ Public Class WADPreviewImageGeneration
         Dim lb As TextureBrush
         Try
             Dim fn As String = BExFileServices.FullFNURLtoFullFN(iFullFnURL)
-            lb = New TextureBrush(New System.Drawing.Bitmap(BExFileServices.FullFNURLtoFullFN(fn)), WrapMode.Tile)
+            Using lBmp As New System.Drawing.Bitmap(BExFileServices.FullFNURLtoFullFN(fn))
+                lb = New TextureBrush(lBmp, WrapMode.Tile)
+            End Using
         Catch ex As Exception
             Log.Debug.Exception("$ Resource not found :" & iFullFnURL, ex)
             lb = New TextureBrush(sbmpUnknown, WrapMode.Tile)
         End Try
-        sBGImages.Add(iFullFnURL, lb)
+        sBGImages(iFullFnURL) = lb
         Return lb
     End Function
 
@@ -796,14 +799,16 @@ Public Class WADPreviewImageGeneration
             If (fn.IndexOf("_prev.gif") > -1) Then
                 fn = fn.Replace("_prev.gif", "_bg.gif")
                 If (System.IO.File.Exists(fn)) Then
-                    lb = New TextureBrush(New Bitmap(fn), WrapMode.Tile)
+                    Using lBmp As New Bitmap(fn)
+                        lb = New TextureBrush(lBmp, WrapMode.Tile)
+                    End Using
                 End If
             End If
         Catch ex As Exception
             Log.Debug.Exception("$ Error constructing texture:" & iFullFnURL, ex)
             lb = Nothing
         End Try
-        sTextures.Add(iFullFnURL, lb)
+        sTextures(iFullFnURL) = lb
         Return lb
     End Function
 
@@ -826,7 +831,7 @@ Public Class WADPreviewImageGeneration
             Log.Debug.Exception("$ Error constructing texture:" & iFullFnURL, ex)
             lImage = Nothing
         End Try
-        sIconImages.Add(iFullFnURL, lImage)
+        sIconImages(iFullFnURL) = lImage
         Return lImage
     End Function
 
@@ -1068,7 +1073,9 @@ Public Class WADPreviewImageGeneration
                 Try
                     Dim fn As String = BExFileServices.FullFNURLtoFullFN(iFullFnURL)
                     If File.Exists(fn) Then
-                        lb = New TextureBrush(New System.Drawing.Bitmap(BExFileServices.FullFNURLtoFullFN(fn)), WrapMode.Tile)
+                        Using lBmp As New System.Drawing.Bitmap(BExFileServices.FullFNURLtoFullFN(fn))
+                            lb = New TextureBrush(lBmp, WrapMode.Tile)
+                        End Using
                     Else
                         Log.Debug.Fail("not exist", "")
                         lb = New TextureBrush(sbmpUnknown, WrapMode.Tile)
@@ -1080,7 +1087,7 @@ Public Class WADPreviewImageGeneration
             End If
 
             ' Cached per URL, so a later registry change affects only URLs not yet cached.
-            sBGImages.Add(iFullFnURL, lb)
+            sBGImages(iFullFnURL) = lb
             Return lb
         End If
     End Function
@@ -1107,7 +1114,9 @@ Public Class WADPreviewImageGeneration
                 Dim fn As String = BExFileServices.FullFNURLtoFullFN(iFullFnURL)
                 fn = fn.ToLower()
                 If File.Exists(fn) Then
-                    lb = New TextureBrush(New Bitmap(fn), WrapMode.Tile)
+                    Using lBmp As New Bitmap(fn)
+                        lb = New TextureBrush(lBmp, WrapMode.Tile)
+                    End Using
                 Else
                     Log.Debug.Fail("not exist", "")
                     lb = New TextureBrush(sbmpUnknown, WrapMode.Tile)
@@ -1117,7 +1126,7 @@ Public Class WADPreviewImageGeneration
                 lb = New TextureBrush(sbmpUnknown, WrapMode.Tile)
             End Try
 
-            sTextures.Add(iFullFnURL, lb)
+            sTextures(iFullFnURL) = lb
             Return lb
         End If
     End Function
@@ -1152,7 +1161,7 @@ Public Class WADPreviewImageGeneration
                 lb = sbmpUnknown
             End Try
 
-            sIconImages.Add(iFullFnURL, lb)
+            sIconImages(iFullFnURL) = lb
             Return lb
         End If
     End Function
@@ -1180,7 +1189,9 @@ Public Class WADPreviewImageGeneration
                 Dim fn As String = BExFileServices.FullFNURLtoFullFN(iFullFnURL)
                 fn = fn.ToLower()
                 If File.Exists(fn) Then
-                    lb = New TextureBrush(New Bitmap(fn))
+                    Using lBmp As New Bitmap(fn)
+                        lb = New TextureBrush(lBmp)
+                    End Using
                 Else
                     If iFullFnURL.IndexOf("container_item") > -1 Then
                         Log.Trace.Fail("Container item w/o top icon?: " & iFullFnURL, "")
@@ -1191,7 +1202,7 @@ Public Class WADPreviewImageGeneration
                 Log.Trace.Exception(ex, "$ Error constructing texture:" & iFullFnURL)
                 lb = New TextureBrush(sbmpUnknown, WrapMode.Tile)
             End Try
-            sTopIconImages.Add(iFullFnURL, lb)
+            sTopIconImages(iFullFnURL) = lb
             Return lb
         End If
     End Function

@@ -58,6 +58,7 @@ Public Class PreviewElementTests
     <Fact>
     Public Sub FixWidthOfAHundredPercentTakesTheParentsWidthAndFixHeightTheHeight()
         Dim lParent As HTMLDivElement = Div(300, 50)
+        lParent.style.width = "300px"
         Dim lImg As HTMLImgElement = Img("ITEM", 10, 10)
         lImg.Parent = lParent
         lImg.setAttribute("fixwidth", "100%")

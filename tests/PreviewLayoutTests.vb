@@ -54,6 +54,19 @@ Public Class PreviewLayoutTests
     End Sub
 
     <Fact>
+    Public Sub ConcurrentCallersEachGetPicturesOfTheirOwnSizes()
+        ' Texts off: libgdiplus itself cannot draw text on several threads at once.
+        Dim lDocs As List(Of XmlDocument) = Enumerable.Range(1, 8).Select(Function(i) Layout(
+            String.Concat(Enumerable.Range(1, 6).Select(Function(j) "<img id='p" & j & "' type='ITEM' width='" & (100 + i) & "' height='" & (10 + j) & "' stylestring='t-'/>")))).ToList()
+        Threading.Tasks.Parallel.ForEach(lDocs, Sub(d) WADPreviewImageGeneration.SetLayoutImages(d))
+        For i As Integer = 1 To 8
+            For j As Integer = 1 To 6
+                AssertPicture(Holder(lDocs(i - 1), "p" & j), 100 + i, 10 + j)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FixWidthAndFixHeightSetTheSize()
         Dim lDoc As XmlDocument = Render(
             "<img id='n' type='ITEM' width='10' height='10' fixwidth='120' fixheight='30'/>" &
@@ -176,7 +189,7 @@ Public Class PreviewLayoutTests
     End Sub
 
     <Fact>
-    Public Sub SameSettingsGiveTheCachedFileAndVerboseTracingKeepsAGif()
+    Public Sub SameSettingsGiveTheCachedFileAndVerboseTracingKeepsACopy()
         Dim lTrace As String = BExFileServices.GetUniqueTraceDir("wadtest")
         BExTrace.TrcApp.Level = TraceLevel.Verbose
         Try
@@ -185,8 +198,8 @@ Public Class PreviewLayoutTests
             WADPreviewImageGeneration.SetLayoutImages(lDoc, lTrace)
             Assert.Equal(Holder(lDoc, "a").GetAttribute("src"), Holder(lDoc, "b").GetAttribute("src"))
             Assert.NotEqual(Holder(lDoc, "a").GetAttribute("src"), Holder(lDoc, "c").GetAttribute("src"))
-            Using lGif As Image = Image.FromFile(lTrace & Path.GetFileName(PictureFile(Holder(lDoc, "c"))))
-                Assert.Equal(Imaging.ImageFormat.Gif.Guid, lGif.RawFormat.Guid)
+            Using lCopy As Image = Image.FromFile(lTrace & Path.GetFileName(PictureFile(Holder(lDoc, "c"))))
+                Assert.Equal(Imaging.ImageFormat.Png.Guid, lCopy.RawFormat.Guid)
             End Using
         Finally
             BExTrace.TrcApp.Level = TraceLevel.Off
