@@ -42,11 +42,11 @@ Partial Public Class WADsMessages
             ''get parameters from XML Chld 
             Dim lChildList As XmlNodeList
             'ist bi:par
-            Dim ArgA As ArrayList = New ArrayList
-            Dim lArgANodes As ArrayList = New ArrayList
+            Dim lParams As ArrayList = New ArrayList
+            Dim lParamAddresses As ArrayList = New ArrayList
             Dim lChildNode As XmlElement
             Dim lNr As Integer
-            Dim lhasattributeValue As Boolean
+            Dim lHasLongText As Boolean
             lChildList = iNode.SelectNodes("./bi:par", WADConst.BINamespaceManager.xmlnsmgr)
             For Each lChildNode In lChildList
                 Log.Debug.Assert(Not lChildNode.HasAttribute("value"), "No information provided", "")
@@ -55,17 +55,17 @@ Partial Public Class WADsMessages
                 ' Slots that no nr names stay Nothing, e.g. nr 0 and 2 give three entries with
                 ' the middle one Nothing.
                 lNr = Common.BExTextServices.ParseIntSafe(lChildNode.GetAttribute("nr"), -1)
-                AssureArrayListSize(ArgA, lNr)
-                ArgA(lNr) = lChildNode.GetAttribute("text")
-                AssureArrayListSize(lArgANodes, lNr)
-                lArgANodes(lNr) = lChildNode.GetAttribute("nodeAddress")
+                AssureArrayListSize(lParams, lNr)
+                lParams(lNr) = lChildNode.GetAttribute("text")
+                AssureArrayListSize(lParamAddresses, lNr)
+                lParamAddresses(lNr) = lChildNode.GetAttribute("nodeAddress")
             Next
-            NodeAdresses = CType(lArgANodes.ToArray(GetType(String)), String())
-            Params = CType(ArgA.ToArray(GetType(String)), String())
+            NodeAdresses = CType(lParamAddresses.ToArray(GetType(String)), String())
+            Params = CType(lParams.ToArray(GetType(String)), String())
             ' The text pool is used only while connected. Otherwise the text attribute stays
             ' as the raw message text.
             If Communication.CommunicationFactory.Connected Then
-                fRawMsgText = Communication.BExTextPool.BWMessage(MsgClass, MsgNo, fRawMsgText, lhasattributeValue, Params)
+                fRawMsgText = Communication.BExTextPool.BWMessage(MsgClass, MsgNo, fRawMsgText, lHasLongText, Params)
             End If
         End Sub
 

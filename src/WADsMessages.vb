@@ -17,7 +17,7 @@ Public Partial Class WADsMessages
         ' The deep copy also brings the par children.
         Dim lNode As XmlElement = CType(iTgtDoc.ImportNode(iMsg.Node, True), XmlElement)
         iTgtDoc.DocumentElement.AppendChild(lNode)
-        Return CType(1, Integer)
+        Return 1
     End Function
     ''' <summary>
     ''' ByRef so that a caller's Nothing is replaced by the new document. An empty document gets
@@ -62,13 +62,12 @@ Public Partial Class WADsMessages
             lNr += 1
         Next
         lMsgNodes = lDoc.SelectNodes("//h:msg", WADConst.BINamespaceManager.xmlnsmgr)
-        Dim larr As New ArrayList
         For Each lNode In lMsgNodes
             lMsg = XMLMsg.CreateMsg(lNode, iDefaultTagLocation)
             AddMessage(iTgtDoc, lMsg)
             lNr += 1
         Next
-        Return CType(lNr, Integer)
+        Return lNr
     End Function
 
 
@@ -147,7 +146,7 @@ Public Partial Class WADsMessages
         ''' </summary>
         Private Params(5) As String
         Private ParamAdresses(5) As String
-        Private mDoc As XmlElement
+        Private mNode As XmlElement
 
 
         Private Sub New(ByVal iMsgType As String, ByVal iMsgClass As String, ByVal iMsgNo As String)
@@ -184,7 +183,6 @@ Public Partial Class WADsMessages
             Dim msgclass As String
             Dim msgno As String
             Dim text As String
-            Dim lDummyN As String = String.Empty
             Dim level As String
             Dim msgtype As String
             ' Only message elements in this namespace take this branch. An element that
@@ -193,11 +191,6 @@ Public Partial Class WADsMessages
                 msgtype = iNode.GetAttribute("msgtype")
                 msgclass = iNode.GetAttribute("msgclass")
                 msgno = iNode.GetAttribute("msgno")
-                If iNode.HasAttribute("nodeAddress") Then
-                    lDummyN = iNode.GetAttribute("nodeAddress")
-                End If
-                lDummyN = String.Empty
-                'Mark2
                 Dim lMsg As New XMLMsg(msgtype, msgclass, msgno)
                 lMsg.rawtext = iNode.GetAttribute("text")
                 lMsg.msgnodeAddress = iNode.GetAttribute("nodeAddress")
@@ -232,7 +225,6 @@ Public Partial Class WADsMessages
                 Next
                 Return lMsg
             ElseIf iNode.LocalName = "msg" Then
-                'Marck1
                 msgclass = iNode.GetAttribute("msgclass")
                 msgno = iNode.GetAttribute("msgno")
                 text = iNode.GetAttribute("text")
@@ -253,8 +245,6 @@ Public Partial Class WADsMessages
                 lMsg.msgnodeAddress = iNode.GetAttribute("nodeAddress")
                 lMsg.rawtext = text
 
-                Dim ArgA As ArrayList = New ArrayList
-                Dim lArgANodes As ArrayList = New ArrayList
                 ' The path has no prefix, so it matches only par children in no namespace.
                 Dim argnodes As XmlNodeList = iNode.SelectNodes("./par")
                 Dim param As XmlElement
@@ -314,10 +304,10 @@ Public Partial Class WADsMessages
         ''' </summary>
         Public ReadOnly Property Node() As XmlElement
             Get
-                If mDoc Is Nothing Then
-                    mDoc = ToNode()
+                If mNode Is Nothing Then
+                    mNode = ToNode()
                 End If
-                Return mDoc
+                Return mNode
             End Get
         End Property
     End Class
