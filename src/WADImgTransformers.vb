@@ -137,7 +137,7 @@ Partial Public Class WADImgTransformers
     ''' </summary>
     Private Shared Function ParseStringVal(ByVal iNode As XmlNode, ByVal iXPath As String, ByVal iNSMgr As XmlNamespaceManager, ByVal iDefault As String) As String
         Try
-            ParseStringVal = CStr(iNode.SelectSingleNode(iXPath, iNSMgr).Value)
+            ParseStringVal = iNode.SelectSingleNode(iXPath, iNSMgr).Value
         Catch ex As Exception
             Return iDefault
         End Try
@@ -161,7 +161,7 @@ Partial Public Class WADImgTransformers
     ''' </summary>
     Private Shared Function ParseAttrStringVal(ByVal iNode As XmlNode, ByVal iAttrName As String, ByVal iDefault As String) As String
         Try
-            ParseAttrStringVal = CStr(CType(iNode, XmlElement).GetAttribute(iAttrName))
+            ParseAttrStringVal = CType(iNode, XmlElement).GetAttribute(iAttrName)
         Catch ex As Exception
             Return iDefault
         End Try
@@ -175,8 +175,7 @@ Partial Public Class WADImgTransformers
                 Return MakeImageSP8(iTargetDirFN, iImageFilePrefix, iImgSettings, iInPlace)
             Catch ex As Exception
                 Log.Trace.Exception(ex, "Giving empty default image back")
-                Dim lDefaultImage As String = BExFileServices.ResolveFilenameAsURL(WADDirectories.WADMDLANGMIME & "unknown.gif")
-                Return lDefaultImage
+                Return BExFileServices.ResolveFilenameAsURL(WADDirectories.WADMDLANGMIME & "unknown.gif")
             End Try
         End If
 
@@ -313,7 +312,6 @@ Partial Public Class WADImgTransformers
                 Dim lColor As Drawing.Color = Drawing.Color.Black
                 lCurrentY = 0
                 Dim lSize As SizeF
-                Dim lFontIndex As Integer = 0
                 For Each s In iImgSettings.fTexts
                     ' In this layout the first text gets brackets even when it was Nothing.
                     If s Is Nothing Then
@@ -351,7 +349,6 @@ Partial Public Class WADImgTransformers
                 lCurrentY = 0
                 lCurrentX = 0
                 Dim lSize As SizeF
-                Dim lFontIndex As Integer = 0
                 Dim lIconOffset As Integer
                 For Each s In iImgSettings.fTexts
                     ' Here a Nothing first text is not bracketed.
@@ -461,20 +458,20 @@ Partial Public Class WADImgTransformers
     End Function
 
     Partial Public Class BExImgStyle
-        Private sKeyCnt As Integer
+        Private mKeyCnt As Integer
 
         Friend mKey As String
         Friend mSRC As String
         Private mStyleString As String
 
         ''' <summary>
-        ''' sKeyCnt is an instance field, so generated keys count only calls on this style; the
+        ''' mKeyCnt is an instance field, so generated keys count only calls on this style; the
         ''' first empty key becomes "1".
         ''' </summary>
         Private Sub SetKey(ByVal iKey As String)
             If iKey Is Nothing OrElse iKey = String.Empty Then
-                sKeyCnt = sKeyCnt + 1
-                mKey = sKeyCnt.ToString
+                mKeyCnt = mKeyCnt + 1
+                mKey = mKeyCnt.ToString
             Else
                 mKey = iKey
             End If
@@ -705,7 +702,6 @@ Partial Public Class WADImgTransformers
 #End Region
 
     Private Shared Function MakeImageSP8(ByVal iTargetDirFN As String, ByVal iImageFilePrefix As String, ByVal iImgSettings As BExImgSettings, ByVal iInPlace As Boolean) As String
-        Dim lIsWithinTNT As Boolean = iImgSettings.withinTNT
         Dim width, height As Integer
 
         ' The SP8 path accepts sizes up to 20000, four times the limit in MakeImage.
@@ -727,14 +723,13 @@ Partial Public Class WADImgTransformers
         Dim s As String
         Dim lsize As SizeF
         Dim b As Integer
-        Dim textcount As Integer
+        Dim cx As Integer
         Dim p As Pen
 
         Dim lColor As Drawing.Color
         Dim lCurrentTextX As Single
-        Dim lFontIndex As Integer
         Dim lIconOffset As Integer
-        Dim cSInt As Integer
+        Dim cy As Integer
 
         With iImgSettings
 
@@ -795,7 +790,6 @@ Partial Public Class WADImgTransformers
                     col = 0
                     lColor = Color.Black
                     lCurrentY = 1
-                    lFontIndex = 0
 
                     For Each s In iImgSettings.fTexts
                         If s Is Nothing Then
@@ -827,7 +821,6 @@ Partial Public Class WADImgTransformers
                     lColor = Color.Black
                     lCurrentY = 1
                     lCurrentTextX = 0
-                    lFontIndex = 0
 
                     For Each s In iImgSettings.fTexts
                         If s Is Nothing Then
@@ -874,17 +867,17 @@ Partial Public Class WADImgTransformers
             If .fStyle.IconImage IsNot Nothing Then
                 g.DrawImage(.fStyle.IconImage, New Point(b, b))
 
-                textcount = .fStyle.IconImage.Width
-                cSInt = .fStyle.IconImage.Height
+                cx = .fStyle.IconImage.Width
+                cy = .fStyle.IconImage.Height
 
                 ' Unlike MakeImage, bottom-right depends on height alone here.
                 If (.Size.Height > iImgSettings.fStyle.CornerIconDisplayMinSize.Height) Then
-                    g.DrawImage(.fStyle.IconImage, New Point(width - textcount - b, height - cSInt - b))
+                    g.DrawImage(.fStyle.IconImage, New Point(width - cx - b, height - cy - b))
                 End If
 
                 If (.Size.Width > iImgSettings.fStyle.CornerIconDisplayMinSize.Width AndAlso .Size.Height > iImgSettings.fStyle.CornerIconDisplayMinSize.Height) Then
-                    g.DrawImage(.fStyle.IconImage, New Point(b, height - cSInt - b))
-                    g.DrawImage(.fStyle.IconImage, New Point(width - textcount - b, b))
+                    g.DrawImage(.fStyle.IconImage, New Point(b, height - cy - b))
+                    g.DrawImage(.fStyle.IconImage, New Point(width - cx - b, b))
                 End If
             End If
 
