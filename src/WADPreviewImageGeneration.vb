@@ -106,7 +106,6 @@ Public Class WADPreviewImageGeneration
                                            Optional ByVal iForced As Boolean = False, _
                                            Optional ByVal lInplace As Boolean = False _
                                            ) As Boolean
-        Dim d As mshtml.IHTMLElement = cImgEl
         Dim lWidth As Integer = getWidth(cImgEl)
         Dim lHeight As Integer = getHeight(cImgEl)
         Dim lNewWidth As Integer = -1
@@ -118,20 +117,20 @@ Public Class WADPreviewImageGeneration
         Try
             ' style.width that cannot be read becomes "-1", which extractOriginalSize later reads
             ' as unknown.
-            lstylewidth = d.style.width
+            lstylewidth = cImgEl.style.width
         Catch ex As Exception
             lstylewidth = "-1"
         End Try
 
         Try
-            lstyleHeight = d.style.height
+            lstyleHeight = cImgEl.style.height
         Catch ex As Exception
             lstyleHeight = "-1"
         End Try
 
         Try
-            lOwidth = d.getAttribute("owidth")
-            lOheight = d.getAttribute("oheight")
+            lOwidth = cImgEl.getAttribute("owidth")
+            lOheight = cImgEl.getAttribute("oheight")
             ' This skip check relies on owidth/oheight written by an earlier call. If they are
             ' missing or not integers, Integer.Parse throws into the empty Catch below and the
             ' image is regenerated.
@@ -141,7 +140,7 @@ Public Class WADPreviewImageGeneration
                     ' size matches is kept. A mismatch falls through to regenerate. A file that
                     ' cannot be loaded also returns False.
                     If BExTrace.TrcApp.TraceVerbose Then
-                        Dim CurrentFN As String = d.getAttribute("src")
+                        Dim CurrentFN As String = cImgEl.getAttribute("src")
                         Try
                             If CurrentFN.ToLower.StartsWith("file:///") Then
                                 CurrentFN = CurrentFN.Substring("file:///".Length)
@@ -175,8 +174,8 @@ Public Class WADPreviewImageGeneration
         lNewWidth = -1
         lNewHeight = -1
 
-        lNewWidth = getFixValue("fixwidth", d)
-        lNewHeight = getFixValue("fixheight", d)
+        lNewWidth = getFixValue("fixwidth", cImgEl)
+        lNewHeight = getFixValue("fixheight", cImgEl)
 
         ' A "100%" height (-2) is ignored here, and so are absent or unparsable values (-1) and
         ' zero or negative ones; only a positive fixheight replaces the rendered height.
@@ -195,7 +194,7 @@ Public Class WADPreviewImageGeneration
             Dim lParentWidth As Integer
             Try
 
-                lstringWidth = CType(d.parentElement, IHTMLElement2).currentStyle.width
+                lstringWidth = CType(cImgEl.parentElement, IHTMLElement2).currentStyle.width
                 lParentWidth = Integer.Parse(lstringWidth.ToLower.Replace("px", ""))
                 lWidth = lParentWidth - 2
                 setWidth(cImgEl, lWidth)
@@ -212,35 +211,35 @@ Public Class WADPreviewImageGeneration
         ' owidth/oheight record the size this render uses, so the next call can return early when
         ' the element has not been resized. iwidth/iheight keep the style width and height read
         ' above ("-1" if unreadable) for extractOriginalSize.
-        d.setAttribute("owidth", lWidth.ToString, 1)
-        d.setAttribute("oheight", lHeight.ToString, 1)
+        cImgEl.setAttribute("owidth", lWidth.ToString, 1)
+        cImgEl.setAttribute("oheight", lHeight.ToString, 1)
 
-        d.setAttribute("width", lWidth.ToString, 1)
-        d.setAttribute("height", lHeight.ToString, 1)
+        cImgEl.setAttribute("width", lWidth.ToString, 1)
+        cImgEl.setAttribute("height", lHeight.ToString, 1)
 
-        d.setAttribute("iwidth", lstylewidth, 1)
-        d.setAttribute("iheight", lstyleHeight, 1)
+        cImgEl.setAttribute("iwidth", lstylewidth, 1)
+        cImgEl.setAttribute("iheight", lstyleHeight, 1)
 
 
         ' A missing type attribute is treated as ITEM here. The XmlElement overload sends a
         ' missing type to MakeImgElse instead.
-        Select Case GetAttrSafe(d, "type", cDIVIMGTYPE_ITEM)
+        Select Case GetAttrSafe(cImgEl, "type", cDIVIMGTYPE_ITEM)
 
             Case cDIVIMGTYPE_IFRAME
-                MakeImgIFRAME(d, Nothing)
+                MakeImgIFRAME(cImgEl, Nothing)
             Case cDIVIMGTYPE_TEXT
-                MakeImgTEXT(d, Nothing)
+                MakeImgTEXT(cImgEl, Nothing)
             Case cDIVIMGTYPE_ITEM
                 ' Only ITEM honours lInplace. DATA_PROVIDER always renders into the scratch
                 ' directory.
-                MakeImgITEMDP(d, Nothing, lInplace)
+                MakeImgITEMDP(cImgEl, Nothing, lInplace)
             Case cDIVIMGTYPE_DATA_PROVIDER
-                MakeImgITEMDP(d, Nothing, False)
+                MakeImgITEMDP(cImgEl, Nothing, False)
                 Return True
             Case Nothing
-                MakeImgElse(d, Nothing)
+                MakeImgElse(cImgEl, Nothing)
             Case Else
-                MakeImgElse(d, Nothing)
+                MakeImgElse(cImgEl, Nothing)
         End Select
 
         Return True
@@ -456,7 +455,6 @@ Public Class WADPreviewImageGeneration
         Dim lImgSettings As New BExImgSettings(sImgStyleText) 'default image
         lImgSettings.fStyle.BGImage = Nothing
         lImgSettings.fStyle.Texture = Nothing
-        Dim lheaders(5) As String
 
         lImgSettings.fTexts(0) = GetAttrSafe(ln, "text0", "")
         lImgSettings.fTexts(1) = GetAttrSafe(ln, "text1", "")
@@ -490,7 +488,6 @@ Public Class WADPreviewImageGeneration
         Dim lImgSettings As New BExImgSettings(sImgStyleIFrame) 'default image
         lImgSettings.fStyle.BGImage = Nothing
         lImgSettings.fStyle.Texture = Nothing
-        Dim lheaders(5) As String
 
         lImgSettings.fTexts(0) = GetAttrSafe(ln, "text0", "")
         lImgSettings.fTexts(1) = GetAttrSafe(ln, "text1", "")
