@@ -192,7 +192,7 @@ Public Class WADsBIText
             Return New Object() {}
         End If
 
-        Return lObjectList.ToArray(GetType(Object))
+        Return lObjectList.ToArray()
     End Function
 
     Private Shared Function escapeBracket(ByVal iStr As String) As String
@@ -209,11 +209,9 @@ Public Class WADsBIText
 
         'replace the text-node by the bind of the text and the reporting property
         Dim lBiNode As XmlElement = texttoBINode(iTextNode.InnerText, iTextNode)
-        Dim lNode As XmlNode
 
-        If lBiNode Is Nothing Then
-        Else
-            lNode = BExXMLShared.replaceNode(iTextNode, lBiNode)
+        If lBiNode IsNot Nothing Then
+            BExXMLShared.replaceNode(iTextNode, lBiNode)
         End If
         Return Nothing
     End Function
