@@ -141,12 +141,10 @@ Public Class WADsBIXDoc
                     Dim CloneNode As XmlNode = pParentNode.CloneNode(True)
                     Dim ChildNodes As XmlNodeList = CloneNode.ChildNodes
                     Dim pTagNode As XmlNode
-                    Dim iCount As Integer
                     Dim CloneNodes As New List(Of XmlNode)
                     For Each pTagNode In ChildNodes
                         If Not WADsBIXDoc.isParamNode(pTagNode) Then
                             CloneNodes.Add(pTagNode)
-                            iCount += 1
                         Else
                             Continue For
                         End If
@@ -154,8 +152,7 @@ Public Class WADsBIXDoc
                     For Each pTagNode In CloneNodes
                         CloneNode.RemoveChild(pTagNode)
                     Next
-                    Dim paramnode As XmlNode = iBodyNode.LastChild
-                    iBodyNode.InsertAfter(CloneNode, paramnode)
+                    iBodyNode.InsertAfter(CloneNode, iBodyNode.LastChild)
                     ' The params moved with the copy; only the other content stays in place.
                     For Each pTagNode In pParentNode.ChildNodes.Cast(Of XmlNode).Where(AddressOf WADsBIXDoc.isParamNode).ToList()
                         pParentNode.RemoveChild(pTagNode)
@@ -178,7 +175,7 @@ Public Class WADsBIXDoc
             End If
 
             ' "%NV%" counts as no value.
-            If pn.HasAttribute("value") AndAlso pn.GetAttribute("value") <> "%NV%" Then
+            If pn.HasAttribute("value") AndAlso pn.GetAttribute("value") <> WADConst.cNotValueRepresen Then
                 Return True
             End If
             ' cmd_data_provider is never downcast to EX_PARAM
@@ -277,8 +274,7 @@ Public Class WADsBIXDoc
         ' param[@name='value']/param[@name='value2']
         ' allow for ../text() 
 
-        Dim xp As String = iXPATH
-        Dim IP() As String = xp.Split("/"c)
+        Dim IP() As String = iXPATH.Split("/"c)
         Dim r As String = ""
         For Each pt As String In IP
             Dim i As Integer
@@ -727,8 +723,8 @@ Public Class WADsBIXDoc
         If re IsNot Nothing Then
             ' A name-only match may still carry a type or index the source lacks; these
             ' asserts flag that.
-            Log.Debug.Assert(CType(re, XmlElement).GetAttribute("type") = stype, "No information provided", "")
-            Log.Debug.Assert(CType(re, XmlElement).GetAttribute("index") = sindex, "No information provided", "")
+            Log.Debug.Assert(re.GetAttribute("type") = stype, "No information provided", "")
+            Log.Debug.Assert(re.GetAttribute("index") = sindex, "No information provided", "")
         End If
         Return re
     End Function
@@ -1008,7 +1004,7 @@ Public Class WADsBIXDoc
         Log.Debug.Assert(WADsBIXDoc.isParamNode(iXmlNode), "No information provided", "")
         Dim s As String = CType(iXmlNode, XmlElement).GetAttribute("value")
         ' An empty or "%NV%" reference means none.
-        If s = String.Empty OrElse s = "%NV%" Then
+        If s = String.Empty OrElse s = WADConst.cNotValueRepresen Then
             Return Nothing
         End If
         ' The reference is upper-cased before matching, so only items whose name attribute is
@@ -1018,7 +1014,7 @@ Public Class WADsBIXDoc
     Public Shared Function dereferenceDPRefToDPNode(ByVal iXmlNode As XmlNode) As XmlElement
         Log.Debug.Assert(WADsBIXDoc.isParamNode(iXmlNode), "No information provided", "")
         Dim s As String = CType(iXmlNode, XmlElement).GetAttribute("value")
-        If s = String.Empty OrElse s = "%NV%" Then
+        If s = String.Empty OrElse s = WADConst.cNotValueRepresen Then
             Return Nothing
         End If
         ' Upper-cased as for items, so only data providers with upper-case names are found.
@@ -1159,7 +1155,6 @@ Public Class WADsBIXDoc
 
         Dim IPXpath As String
         Dim r As String
-        r = ""
         r = iXMLNode.Name
 
         'get tagname and tagposition
@@ -1373,7 +1368,7 @@ Public Class WADsBIXDoc
 
     Public Shared Function GetDPTechName(ByVal iDPNode As XmlElement, ByVal iDefaultValue As String) As String
         ' initial state
-        Dim istate As String = WADsBIXDoc.Simple.getParameterValueOrDefault(iDPNode, wadconst.WADCN.C_Initial_State, "%NV%")
+        Dim istate As String = WADsBIXDoc.Simple.getParameterValueOrDefault(iDPNode, wadconst.WADCN.C_Initial_State, WADConst.cNotValueRepresen)
         Dim sinfopnode As XmlElement = WADsBIXDoc.Simple.getParameterNode(iDPNode, wadconst.WADCN.C_Initial_State)
         ' Without an initial-state param the default is returned.
         If sinfopnode Is Nothing Then
@@ -1627,7 +1622,7 @@ Public Class WADsBIXDoc
     ''' <remarks>does NOT work on item or param with Servervalues!</remarks>
     Public Shared Function getPrimaryDPName(ByVal ixmlnode As XmlElement) As String
         ' This is used to evaluate the parameter ITEM_DataProvider
-        Return WADsBIXDoc.Simple.getParameterValueOrDefault(ixmlnode, wadconst.WADCN.C_data_provider_ref, "%NV%")
+        Return WADsBIXDoc.Simple.getParameterValueOrDefault(ixmlnode, wadconst.WADCN.C_data_provider_ref, WADConst.cNotValueRepresen)
     End Function
 
     Enum EnumNameType
@@ -1701,7 +1696,7 @@ Public Class WADsBIXDoc
     ''' <param name="iPrefix">the name prefix that is to be checked for</param>        
     ''' <remarks></remarks>
     Public Shared Function GenerateInitialName(ByVal ixDoc As XmlDocument, ByVal iNameType As EnumNameType, Optional ByVal iPrefix As String = Nothing) As String
-        Dim sNamePropoal As String
+        Dim sNameProposal As String
         Dim idx As Integer
         Select Case iNameType
             Case EnumNameType.DPName
@@ -1732,18 +1727,15 @@ Public Class WADsBIXDoc
         If iPrefix.Length > 27 Then
             iPrefix = iPrefix.Substring(0, 27)
         End If
-        Dim i As Integer
         idx = 1
-        i = 1
-        sNamePropoal = iPrefix & "_" & idx.ToString
+        sNameProposal = iPrefix & "_" & idx.ToString
         ' Numbers count up from 1 until the name is free; with CHA_1 and CHA_2 taken the
         ' proposal is CHA_3.
-        Do Until IsUniqueName(ixDoc, iNameType, sNamePropoal, Nothing)
-            i += 1
-            idx = i
-            sNamePropoal = iPrefix & "_" & idx.ToString
+        Do Until IsUniqueName(ixDoc, iNameType, sNameProposal, Nothing)
+            idx += 1
+            sNameProposal = iPrefix & "_" & idx.ToString
         Loop
-        Return sNamePropoal
+        Return sNameProposal
     End Function
 
     Public Shared Function IsLegalName(ByVal iNameType As WADsBIXDoc.EnumNameType, ByVal iNameProposal As String) As Boolean
@@ -1826,17 +1818,14 @@ Public Class WADsBIXDoc
     ''' <remarks></remarks>
     Public Shared Sub AlignCollectionMembersByIndex(ByVal iNode As XmlElement)
         ' Every param child must carry an integer index attribute, or CInt throws.
-        Dim iChildCount, i, index As Integer
+        Dim i, index As Integer
         Dim aChildNode As XmlNode
-        Dim iListpos As Integer
         Dim prevNode As XmlNode
-        Dim OtherChildren As ArrayList
         Dim aChildNodeByIndex As Hashtable
         Dim aIndexSort As ArrayList
-        OtherChildren = New ArrayList
         aChildNodeByIndex = New Hashtable
         aIndexSort = New ArrayList
-        Dim bAlreadyInOrder As Boolean = False
+        Dim bOutOfOrder As Boolean = False
         'check uniqueness of indices
         AssureUniqueCollectionMemberIndices(iNode)
 
@@ -1844,29 +1833,26 @@ Public Class WADsBIXDoc
         ' throw on a repeated key.
         For Each aChildNode In iNode.ChildNodes
             If isParamNode(aChildNode) Then
-                iChildCount += 1
                 index = CInt(CType(aChildNode, XmlElement).GetAttribute("index"))
                 aChildNodeByIndex.Add(index, aChildNode)
                 ' The flag is set once an index is lower than the one before it; otherwise the
                 ' children are already ascending and nothing moves.
                 If i > index Then
-                    bAlreadyInOrder = True
+                    bOutOfOrder = True
                 End If
                 i = index
-                OtherChildren.Add(aChildNode)
                 aIndexSort.Add(index)
             End If
         Next
 
 
-        If Not bAlreadyInOrder Then
+        If Not bOutOfOrder Then
             Exit Sub
         End If
 
         ' Sort (make sure the indices are sorted, they may be numbered differently from the order of the children
         aIndexSort.Sort()
 
-        iListpos = -1
         prevNode = Nothing
         ' InsertAfter with Nothing puts the node first, then each next one goes after the
         ' previous, so params end at the front in index order with other children after them.
@@ -1882,7 +1868,7 @@ Public Class WADsBIXDoc
     ' Makes sure that there are no child nodes which have identical index values.
     ' CAUTION: this does not necessarily align the indices of the current set of items with the range(start value, start value + <number of Children>)
     Public Shared Sub AssureUniqueCollectionMemberIndices(ByVal iNode As XmlElement)
-        Dim iChildCount, i, index As Integer
+        Dim index As Integer
         Dim aChildNode As XmlNode
         Dim IndexList As ArrayList
 
@@ -1890,7 +1876,6 @@ Public Class WADsBIXDoc
         If iNode.ChildNodes Is Nothing Then Exit Sub
         For Each aChildNode In iNode.ChildNodes
             If isParamNode(aChildNode) Then
-                iChildCount += 1
                 index = CInt(CType(aChildNode, XmlElement).GetAttribute("index"))
                 ' The first holder of an index keeps it; later ones get the lowest index no
                 ' param uses. Example: 1,1,3 becomes 1,2,3.
@@ -1995,31 +1980,25 @@ Public Class WADsBIXDoc
 
             Dim IPXpath As String
             Dim r As String
-            r = ""
             r = iXMLNode.Name & "["
 
             'get tagname and tagposition
             Dim sTagName As String
             sTagName = iXMLNode.Name
-            Dim sTagPosition As String
             Dim sIndex, sPos As Integer
             sIndex = 1 + countPrecedingSiblingWithName(iXMLNode, sTagName)
-            sTagPosition = sIndex.ToString
             sPos = 1 + CountPrecedingSiblings(iXMLNode)
             r = r & sIndex.ToString & "|" & sPos.ToString & "|"
 
             'build node id (last node)
             Dim sID As String
-            sID = ""
             ' An id attribute wins; otherwise data_provider and item use name, command uses
             ' type and param uses name.
             If iXMLNode.NodeType = XmlNodeType.Element Then
                 'get id of node
                 sID = CType(iXMLNode, XmlElement).GetAttribute("id", "")
                 If sID <> String.Empty Then
-                    If sID <> String.Empty Then
-                        r = r & "@id='" & sID & "'"
-                    End If
+                    r = r & "@id='" & sID & "'"
                 Else
                     Dim nt As String = iXMLNode.LocalName
 
@@ -2079,23 +2058,19 @@ Public Class WADsBIXDoc
 
             Dim IPXpath As String
             Dim r As String
-            r = ""
             r = iXMLNode.Name & "["
 
             'get tagname and tagposition
             Dim sTagName As String
             sTagName = iXMLNode.Name
-            Dim sTagPosition As String
             Dim sIndex, sPos As Integer
             ' Same counts as the XmlNode form, taken with XPath on the navigator.
             sIndex = CInt(iXMLNode.Evaluate("1+count(./preceding-sibling::*[name()='" & sTagName & "'])"))
-            sTagPosition = sIndex.ToString
             sPos = CInt(iXMLNode.Evaluate("1+count(./preceding-sibling::*)"))
             r = r & sIndex.ToString & "|" & sPos.ToString & "|"
 
             'build node id (last node)
             Dim sID As String
-            sID = ""
             'get id of node
             sID = iXMLNode.GetAttribute("id", "")
 
